@@ -147,6 +147,30 @@ Module ModPrintjob
   End Function
 
   ''' <summary>
+  '''   Erstellt Summary und, für Partei 0, Quittung als PDF im PDFdir
+  ''' </summary>
+  ''' <param name="alnr">Auftragsnummer</param>
+  ''' <param name="partno">Parteinummer</param>
+  ''' <remarks>The Summary takes the order's data and the number of contracts as variables.</remarks>
+  Private Sub Generate_Quittung(ByVal alnr As Integer, ByVal partno As Integer)
+    Const wdFormatPDF As Integer = 17
+
+    docword = objword.Documents.Open(Workverzeichnis & Dokumentname_Summary)
+    For Each col As DataColumn In TmpData.Columns
+      docword.Variables.Add(col.ColumnName, TmpData.Rows(0)(col).ToString)
+    Next
+    docword.Variables.Add("Anzahl_Vertraege", Get_Anzahl_Vertraege(alnr))
+    docword.SaveAs2(PDFdir & Dokumentname_Summary_PDF, wdFormatPDF)
+    docword.Close(False)
+
+    If partno = 0 Then
+      docword = objword.Documents.Open(Workverzeichnis & Dokumentname_Quittung)
+      docword.SaveAs2(PDFdir & Dokumentname_Quittung_PDF, wdFormatPDF)
+      docword.Close(False)
+    End If
+  End Sub
+
+  ''' <summary>
   '''   Speichert die aufbereiteten PDF-Daten in der Druckauftarg
   ''' </summary>
   ''' <param name="partno"> Parteinummer </param>
