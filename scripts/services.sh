@@ -13,7 +13,7 @@ if ! runuser -u postgres -- psql -tAc "select 1 from pg_roles where rolname = '$
 fi
 for db in edoka:002_EDKB07WS/sql/edoka.sql journale:002_EDKB07WS/sql/journale.sql bms:001_DataAccess/sql/bms.sql; do
     name=${db%%:*}; file=$top/${db#*:}
-    if [ "${1:-}" = --fresh ]; then psql -q -d postgres -c "drop database if exists $name" 2>/dev/null; fi
+    if [ "${1:-}" = --fresh ]; then psql -q -d postgres -c "drop database if exists $name with (force)" 2>/dev/null; fi
     if ! psql -tAd postgres -c "select 1 from pg_database where datname = '$name'" | grep -q 1; then
         psql -q -d postgres -c "create database $name"
         psql -q -v ON_ERROR_STOP=1 -d "$name" -f "$file"

@@ -677,7 +677,7 @@ Module ModPrintjob
 
 
     SQL_C.Parameters.Add(New SqlClient.SqlParameter("@alnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, alnr))
-    SQL_C.Parameters.Add(New SqlClient.SqlParameter("@beilagedatum", SqlDbType.VarChar, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, beilagedatum))
+    SQL_C.Parameters.Add(New SqlClient.SqlParameter("@beilagedatum", SqlDbType.VarChar, Len(beilagedatum), ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, beilagedatum))
     SQL_C.Parameters.Add(New SqlClient.SqlParameter("@Beilage", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, 0))
 
     SQL_C.Connection = conn_edoka.scoDBConnection

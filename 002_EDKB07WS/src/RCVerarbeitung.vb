@@ -196,7 +196,7 @@ Public NotInheritable Class RCVerarbeitung
                     If UseTestMode Then
                         Rename(TestParamFilePath & "\" & userid & partstr & timestamp & ".123", TestParamFilePath & "\" & userid & partstr & timestamp & ".txt")
                     Else
-                        Rename(ParamFileOutputPath & "\" & userid & partstr & timestamp & ".123", TestParamFilePath & "\" & userid & partstr & timestamp & ".txt")
+                        Rename(ParamFileOutputPath & "\" & userid & partstr & timestamp & ".123", ParamFileOutputPath & "\" & userid & partstr & timestamp & ".txt")
                     End If
                 Next
             Catch ex As Exception

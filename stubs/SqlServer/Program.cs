@@ -176,8 +176,8 @@ sealed class Session(TcpClient client, string pgBase)
         int start = SkipAllHeaders(data);
         try
         {
-            if (!Execute(Encoding.Unicode.GetString(data, start, data.Length - start), new List<Param>(), w, TdsWriter.Done))
-                w.DoneToken(TdsWriter.Done, 0, 0);
+            Execute(Encoding.Unicode.GetString(data, start, data.Length - start), new List<Param>(), w, TdsWriter.Done);
+            w.DoneToken(TdsWriter.Done, 0, 0);
         }
         catch (Exception ex)
         {
@@ -253,27 +253,26 @@ sealed class Session(TcpClient client, string pgBase)
     };
 
     /// <summary>
-    /// Runs SQL text, with its SET FMTONLY / NO_BROWSETABLE options, and writes its result sets;
-    /// returns whether it wrote any DONE token.
+    /// Runs SQL text, with its SET FMTONLY / NO_BROWSETABLE options, and writes its result sets
+    /// and row counts; the caller writes the final DONE.
     /// </summary>
-    bool Execute(string sql, List<Param> ps, TdsWriter w, byte doneToken)
+    void Execute(string sql, List<Param> ps, TdsWriter w, byte doneToken)
     {
-        bool any = false;
         int pos = 0;
         foreach (Match m in SetOption.Matches(sql))
         {
-            any |= ExecuteStatements(sql[pos..m.Index], ps, w, doneToken);
+            ExecuteStatements(sql[pos..m.Index], ps, w, doneToken);
             bool on = m.Groups[2].Value.Equals("ON", StringComparison.OrdinalIgnoreCase);
             if (m.Groups[1].Value.Equals("FMTONLY", StringComparison.OrdinalIgnoreCase)) fmtOnly = on; else browse = on;
             pos = m.Index + m.Length;
         }
-        return ExecuteStatements(sql[pos..], ps, w, doneToken) | any;
+        ExecuteStatements(sql[pos..], ps, w, doneToken);
     }
 
-    bool ExecuteStatements(string sql, List<Param> ps, TdsWriter w, byte doneToken)
+    void ExecuteStatements(string sql, List<Param> ps, TdsWriter w, byte doneToken)
     {
         sql = Unquote(sql);
-        if (sql.Trim().Trim(';').Trim().Length == 0) return false;
+        if (sql.Trim().Trim(';').Trim().Length == 0) return;
         using var cmd = Command(sql, ps);
         var behavior = (fmtOnly ? CommandBehavior.SchemaOnly : CommandBehavior.Default) | (browse ? CommandBehavior.KeyInfo : 0);
         bool results = false;
@@ -297,8 +296,7 @@ sealed class Session(TcpClient client, string pgBase)
             affected = reader.RecordsAffected;
         }
         if (!results || affected > 0)
-            w.DoneToken(doneToken, affected >= 0 ? TdsWriter.Count : (ushort)0, affected);
-        return true;
+            w.DoneToken(doneToken, (ushort)(TdsWriter.More | (affected >= 0 ? TdsWriter.Count : 0)), affected);
     }
 
     /// <summary>

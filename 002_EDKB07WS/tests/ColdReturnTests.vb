@@ -1,0 +1,76 @@
+''' <summary>Jobs 2 and 3: Cold's return files in ColdOutputFolder.</summary>
+<Collection("Service")>
+Public Class ColdReturnTests
+    Private Const Stamp As String = "20261216093000"
+    Private ReadOnly m_pdf As Byte() = MakePdf("Cold")
+
+    ''' <summary>A print job for a new TG number; returns its number.</summary>
+    Private Shared Function NewJob(ByVal tgNummer As String) As Integer
+        Return CInt(Scalar("edoka", "insert into edex_bl_druckjob (tgnummer, filetimestamp, anzahl_dokumente, nrpar00, bkpar00) values (@p0, @p1, 3, 4711, 'Muster') returning druckjobnr", tgNummer, Stamp))
+    End Function
+
+    Private Shared Function Status(ByVal job As Integer) As Integer
+        Return CInt(Scalar("edoka", "select status from edex_bl_druckjob where druckjobnr = @p0", job))
+    End Function
+
+    Private Shared Function ColdFile(ByVal name As String) As String
+        Return Path.Combine(Setting("ColdOutputFolder"), name)
+    End Function
+
+    Private Sub Deliver(ByVal tgNummer As String, ByVal part As String, ByVal retText As String)
+        File.WriteAllBytes(Path.Combine(Setting("EDKB07OutputFolder"), tgNummer & part & Stamp & ".pdf"), m_pdf)
+        File.WriteAllText(ColdFile(tgNummer & part & Stamp & ".ret"), retText)
+    End Sub
+
+    <Fact>
+    Public Sub A_ret_file_stores_the_pdf_in_the_job_and_sets_status_2()
+        Dim tg As String = NewTgNummer()
+        Dim job As Integer = NewJob(tg)
+        Deliver(tg, "00", "OK" & vbLf)
+
+        Assert.True(WaitUntil(Function() Status(job) = 2))
+        Assert.Equal(m_pdf, CType(Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job), Byte()))
+        Assert.False(File.Exists(ColdFile(tg & "00" & Stamp & ".ret")))
+        Assert.False(File.Exists(ColdFile(tg & "00" & Stamp & ".ret_done")))
+    End Sub
+
+    <Fact>
+    Public Sub A_ret_file_of_a_part_stores_the_pdf_in_the_part_row()
+        Dim tg As String = NewTgNummer()
+        Dim job As Integer = NewJob(tg)
+        Query("edoka", "insert into edex_bl_druckjob_part (druckjobnr, partno, anzahl_dokumente) values (@p0, 1, 3)", job)
+        Deliver(tg, "01", "OK" & vbLf)
+
+        Assert.True(WaitUntil(Function() Status(job) = 2))
+        Assert.Equal(m_pdf, CType(Scalar("edoka", "select pdfdokument from edex_bl_druckjob_part where druckjobnr = @p0 and partno = 1", job), Byte()))
+        Assert.IsType(Of DBNull)(Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job))
+    End Sub
+
+    <Fact>
+    Public Sub An_empty_ret_file_sets_status_3()
+        Dim tg As String = NewTgNummer()
+        Dim job As Integer = NewJob(tg)
+        Deliver(tg, "00", "")
+
+        Assert.True(WaitUntil(Function() Status(job) = 3))
+        Assert.IsType(Of DBNull)(Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job))
+    End Sub
+
+    <Fact>
+    Public Sub A_pdf_that_cannot_be_stored_sets_status_3()
+        Dim tg As String = NewTgNummer()
+        Dim job As Integer = NewJob(tg)
+        File.WriteAllText(ColdFile(tg & "01" & Stamp & ".ret"), "OK" & vbLf)
+
+        Assert.True(WaitUntil(Function() Status(job) = 3))
+    End Sub
+
+    <Fact>
+    Public Sub A_FAILED_file_sets_status_3()
+        Dim tg As String = NewTgNummer()
+        Dim job As Integer = NewJob(tg)
+        File.WriteAllText(ColdFile(tg & "00" & Stamp & ".FAILED"), "")
+
+        Assert.True(WaitUntil(Function() Status(job) = 3))
+    End Sub
+End Class
