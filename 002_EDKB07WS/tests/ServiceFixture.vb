@@ -2,7 +2,13 @@
 Public Class ServiceFixture
     Implements IDisposable
 
-    Private ReadOnly m_service As Process = StartService()
+    Private m_service As Process = StartService()
+
+    ''' <summary>Runs the service from another folder instead.</summary>
+    Public Sub Restart(ByVal bin As String)
+        StopService(m_service)
+        m_service = StartService(bin)
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StopService(m_service)
