@@ -3,7 +3,7 @@
 # the SQL Server stand-in where they are not running, and runs all tests under Mono.
 set -u
 cd "$(dirname "$0")"
-for project in stubs/SqlServer 002_EDKB07WS/tests 001_DataAccess/tests; do
+for project in stubs/SqlServer 002_EDKB07WS/tests 001_DataAccess/tests 001_DataAccess/example; do
     dotnet build "$project" -nologo -v q -clp:ErrorsOnly || exit 1
 done
 standin=started; (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && standin=running

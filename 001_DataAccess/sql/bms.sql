@@ -96,3 +96,9 @@ $$ language sql;
 create function checkisrunning(programmid int, out isrunning boolean) as $$
     select p.isrunning from programm p where p.programmid = $1
 $$ language sql;
+
+-- Example data: a job of program 6 with a start parameter and a notification to a file.
+insert into job (programmid, jobtypid, jobname, nextstartdate) values (6, 1, 'EDKB07 Druckjobs', now());
+insert into startparameter (jobid, startparametertypid, parametervalue) values (1, 1, '/tmp/EDKB07/Param');
+insert into benachrichtigung (programmid, titel, meldung, ismitfehlertext, benachrichtigungtypid, notiparamvalue)
+values (6, '##PROG_NAME## gelaufen', 'Der Lauf von ##PROG_NAME## ist beendet.', true, 2, '/tmp/bms-notifications.txt');

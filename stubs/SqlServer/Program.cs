@@ -235,7 +235,14 @@ sealed class Session(TcpClient client, string pgBase)
     {
         var cmd = new NpgsqlCommand(sql, pg);
         foreach (var p in ps)
-            cmd.Parameters.Add(new NpgsqlParameter(p.Name.TrimStart('@'), DbType(p.Type)) { Value = p.Value });
+        {
+            // SqlClient sends an untyped NULL as nvarchar; SQL Server converts it to any type.
+            var parameter = p.Value is DBNull && p.Type.HasCollation
+                ? new NpgsqlParameter { ParameterName = p.Name.TrimStart('@') }
+                : new NpgsqlParameter(p.Name.TrimStart('@'), DbType(p.Type));
+            parameter.Value = p.Value;
+            cmd.Parameters.Add(parameter);
+        }
         return cmd;
     }
 
