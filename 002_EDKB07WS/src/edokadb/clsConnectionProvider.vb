@@ -7,7 +7,6 @@ Namespace edokadb
     ''' </summary>
     Public Class clsConnectionProvider
         Private ReadOnly m_scoDBConnection As New SqlConnection
-        Private m_stCurrentTransaction As SqlTransaction
 
         Public Property sConnectionString() As String
             Get
@@ -26,13 +25,13 @@ Namespace edokadb
 
         Public ReadOnly Property bIsTransactionPending() As Boolean
             Get
-                Return m_stCurrentTransaction IsNot Nothing
+                Return False
             End Get
         End Property
 
         Public ReadOnly Property stCurrentTransaction() As SqlTransaction
             Get
-                Return m_stCurrentTransaction
+                Return Nothing
             End Get
         End Property
 
@@ -44,18 +43,8 @@ Namespace edokadb
             Return True
         End Function
 
-        ''' <summary>
-        ''' Ends a pending transaction, committed or rolled back as asked, and closes the connection.
-        ''' </summary>
+        ''' <summary>Closes the connection; no transaction is pending to commit.</summary>
         Public Function CloseConnection(ByVal bCommitPendingTransaction As Boolean) As Boolean
-            If bIsTransactionPending Then
-                If bCommitPendingTransaction Then
-                    m_stCurrentTransaction.Commit()
-                Else
-                    m_stCurrentTransaction.Rollback()
-                End If
-                m_stCurrentTransaction = Nothing
-            End If
             m_scoDBConnection.Close()
             Return True
         End Function
