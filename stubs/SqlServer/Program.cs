@@ -248,14 +248,11 @@ sealed class Session(TcpClient client, string pgBase)
 
     static NpgsqlDbType DbType(TdsType t) => t.Type switch
     {
-        TdsType.IntN => t.Length == 8 ? NpgsqlDbType.Bigint : t.Length == 4 ? NpgsqlDbType.Integer : NpgsqlDbType.Smallint,
+        TdsType.IntN => t.Length == 8 ? NpgsqlDbType.Bigint : NpgsqlDbType.Integer,
         TdsType.BitN => NpgsqlDbType.Boolean,
-        TdsType.FltN => t.Length == 4 ? NpgsqlDbType.Real : NpgsqlDbType.Double,
-        TdsType.DateTimeN or TdsType.DateTime2N => NpgsqlDbType.Timestamp,
-        TdsType.Date => NpgsqlDbType.Date,
-        TdsType.MoneyN or TdsType.DecimalN or TdsType.NumericN => NpgsqlDbType.Numeric,
-        TdsType.Guid => NpgsqlDbType.Uuid,
-        TdsType.VarBinary or TdsType.Binary => NpgsqlDbType.Bytea,
+        TdsType.FltN => NpgsqlDbType.Double,
+        TdsType.DateTimeN => NpgsqlDbType.Timestamp,
+        TdsType.VarBinary => NpgsqlDbType.Bytea,
         _ => NpgsqlDbType.Text,
     };
 

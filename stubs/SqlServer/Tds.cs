@@ -4,33 +4,31 @@ using System.Text;
 
 namespace SqlServerStandIn;
 
-/// <summary>A TDS data type as it stands in TYPE_INFO: the type byte, its length and collation.</summary>
+/// <summary>
+/// A TDS data type as it stands in TYPE_INFO: the type byte and its length. Only the types that the
+/// callers send and the schemas return: int, bigint, bit, float, datetime, (n)varchar, varbinary.
+/// </summary>
 sealed class TdsType
 {
-    public const byte IntN = 0x26, BitN = 0x68, FltN = 0x6D, DateTimeN = 0x6F, MoneyN = 0x6E, Guid = 0x24,
-        DecimalN = 0x6A, NumericN = 0x6C, NVarChar = 0xE7, VarChar = 0xA7, NChar = 0xEF, Char = 0xAF,
-        VarBinary = 0xA5, Binary = 0xAD, Date = 0x28, DateTime2N = 0x2A;
+    public const byte IntN = 0x26, BitN = 0x68, FltN = 0x6D, DateTimeN = 0x6F, NVarChar = 0xE7, VarChar = 0xA7, VarBinary = 0xA5;
 
     public static readonly byte[] Collation = { 0x09, 0x04, 0xD0, 0x00, 0x34 };
 
     public byte Type;
     public int Length;          // the byte length; 0xFFFF for the max types, sent as PLP
-    public byte Precision, Scale;
 
-    public bool IsPlp => Length == 0xFFFF && (HasCollation || Type == VarBinary || Type == Binary);
-    public bool HasCollation => Type is NVarChar or VarChar or NChar or Char;
+    public bool HasCollation => Type is NVarChar or VarChar;
+    public bool IsVariable => HasCollation || Type == VarBinary;
+    public bool IsPlp => IsVariable && Length == 0xFFFF;
 
     /// <summary>The type of a result column of the given .NET type.</summary>
     public static TdsType ForColumn(Type t)
     {
-        if (t == typeof(short)) return new TdsType { Type = IntN, Length = 2 };
         if (t == typeof(int)) return new TdsType { Type = IntN, Length = 4 };
         if (t == typeof(long)) return new TdsType { Type = IntN, Length = 8 };
         if (t == typeof(bool)) return new TdsType { Type = BitN, Length = 1 };
-        if (t == typeof(float)) return new TdsType { Type = FltN, Length = 4 };
-        if (t == typeof(double) || t == typeof(decimal)) return new TdsType { Type = FltN, Length = 8 };
-        if (t == typeof(DateTime) || t == typeof(DateOnly) || t == typeof(DateTimeOffset))
-            return new TdsType { Type = DateTimeN, Length = 8 };
+        if (t == typeof(double)) return new TdsType { Type = FltN, Length = 8 };
+        if (t == typeof(DateTime)) return new TdsType { Type = DateTimeN, Length = 8 };
         if (t == typeof(byte[])) return new TdsType { Type = VarBinary, Length = 0xFFFF };
         return new TdsType { Type = NVarChar, Length = 0xFFFF };
     }
@@ -40,16 +38,9 @@ sealed class TdsType
         var t = new TdsType { Type = r.U8() };
         switch (t.Type)
         {
-            case IntN: case BitN: case FltN: case DateTimeN: case MoneyN: case Guid:
-                t.Length = r.U8(); break;
-            case DecimalN: case NumericN:
-                t.Length = r.U8(); t.Precision = r.U8(); t.Scale = r.U8(); break;
-            case NVarChar: case VarChar: case NChar: case Char:
-                t.Length = r.U16(); r.Skip(5); break;
-            case VarBinary: case Binary:
-                t.Length = r.U16(); break;
-            case Date: break;
-            case DateTime2N: t.Scale = r.U8(); break;
+            case IntN: case BitN: case FltN: case DateTimeN: t.Length = r.U8(); break;
+            case NVarChar: case VarChar: t.Length = r.U16(); r.Skip(5); break;
+            case VarBinary: t.Length = r.U16(); break;
             default: throw new NotSupportedException($"TDS type 0x{t.Type:X2} is not served");
         }
         return t;
@@ -58,17 +49,11 @@ sealed class TdsType
     public void WriteInfo(TdsWriter w)
     {
         w.U8(Type);
-        switch (Type)
+        if (!IsVariable) w.U8((byte)Length);
+        else
         {
-            case NVarChar: case VarChar: case NChar: case Char:
-                w.U16((ushort)Length); w.Bytes(Collation); break;
-            case VarBinary: case Binary:
-                w.U16((ushort)Length); break;
-            case DecimalN: case NumericN:
-                w.U8((byte)Length); w.U8(Precision); w.U8(Scale); break;
-            case Date: break;
-            case DateTime2N: w.U8(Scale); break;
-            default: w.U8((byte)Length); break;
+            w.U16((ushort)Length);
+            if (HasCollation) w.Bytes(Collation);
         }
     }
 
@@ -78,7 +63,7 @@ sealed class TdsType
     {
         byte[] data;
         if (IsPlp) data = r.Plp();
-        else if (Type is NVarChar or VarChar or NChar or Char or VarBinary or Binary)
+        else if (IsVariable)
         {
             int len = r.U16();
             data = len == 0xFFFF ? null : r.Take(len);
@@ -89,40 +74,17 @@ sealed class TdsType
             data = len == 0 ? null : r.Take(len);
         }
         if (data == null) return DBNull.Value;
-        switch (Type)
+        return Type switch
         {
-            case IntN:
-                return data.Length switch { 1 => (short)data[0], 2 => BinaryPrimitives.ReadInt16LittleEndian(data),
-                    4 => BinaryPrimitives.ReadInt32LittleEndian(data), _ => BinaryPrimitives.ReadInt64LittleEndian(data) };
-            case BitN: return data[0] != 0;
-            case FltN:
-                return data.Length == 4 ? BinaryPrimitives.ReadSingleLittleEndian(data) : BinaryPrimitives.ReadDoubleLittleEndian(data);
-            case DateTimeN:
-                if (data.Length == 4)
-                    return Base1900.AddDays(BinaryPrimitives.ReadUInt16LittleEndian(data))
-                        .AddMinutes(BinaryPrimitives.ReadUInt16LittleEndian(data.AsSpan(2)));
-                return Base1900.AddDays(BinaryPrimitives.ReadInt32LittleEndian(data))
-                    .AddMilliseconds(Math.Round(BinaryPrimitives.ReadUInt32LittleEndian(data.AsSpan(4)) * 10 / 3.0));
-            case MoneyN:
-                long money = data.Length == 4 ? BinaryPrimitives.ReadInt32LittleEndian(data)
-                    : ((long)BinaryPrimitives.ReadInt32LittleEndian(data) << 32) | BinaryPrimitives.ReadUInt32LittleEndian(data.AsSpan(4));
-                return money / 10000m;
-            case Guid: return new Guid(data);
-            case DecimalN: case NumericN:
-                var mag = new System.Numerics.BigInteger(data.AsSpan(1), isUnsigned: true);
-                var d = (decimal)mag / (decimal)Math.Pow(10, Scale);
-                return data[0] == 1 ? d : -d;
-            case NVarChar: case NChar: return Encoding.Unicode.GetString(data);
-            case VarChar: case Char: return Encoding.Latin1.GetString(data);
-            case Date: return DateTime.MinValue.AddDays(data[0] | data[1] << 8 | data[2] << 16);
-            case DateTime2N:
-                var time = new byte[8];
-                Array.Copy(data, time, data.Length - 3);
-                long units = BinaryPrimitives.ReadInt64LittleEndian(time);
-                int days = data[^3] | data[^2] << 8 | data[^1] << 16;
-                return DateTime.MinValue.AddDays(days).AddTicks(units * (long)Math.Pow(10, 7 - Scale));
-            default: return data;
-        }
+            IntN => data.Length == 4 ? BinaryPrimitives.ReadInt32LittleEndian(data) : BinaryPrimitives.ReadInt64LittleEndian(data),
+            BitN => data[0] != 0,
+            FltN => BinaryPrimitives.ReadDoubleLittleEndian(data),
+            DateTimeN => Base1900.AddDays(BinaryPrimitives.ReadInt32LittleEndian(data))
+                .AddMilliseconds(Math.Round(BinaryPrimitives.ReadUInt32LittleEndian(data.AsSpan(4)) * 10 / 3.0)),
+            NVarChar => Encoding.Unicode.GetString(data),
+            VarChar => Encoding.Latin1.GetString(data),
+            _ => data,
+        };
     }
 
     public void WriteValue(TdsWriter w, object value)
@@ -130,28 +92,20 @@ sealed class TdsType
         if (value is null or DBNull)
         {
             if (IsPlp) w.U64(ulong.MaxValue);
-            else if (HasCollation || Type is VarBinary or Binary) w.U16(0xFFFF);
+            else if (IsVariable) w.U16(0xFFFF);
             else w.U8(0);
             return;
         }
         switch (Type)
         {
             case IntN:
-                long l = Convert.ToInt64(value);
                 w.U8((byte)Length);
-                if (Length == 1) w.U8((byte)l);
-                else if (Length == 2) w.U16((ushort)(short)l);
-                else if (Length == 4) w.U32((uint)(int)l);
-                else w.U64((ulong)l);
+                if (Length == 4) w.U32((uint)Convert.ToInt32(value)); else w.U64((ulong)Convert.ToInt64(value));
                 break;
             case BitN: w.U8(1); w.U8(Convert.ToBoolean(value) ? (byte)1 : (byte)0); break;
-            case FltN:
-                if (Length == 4) { w.U8(4); w.U32(BitConverter.SingleToUInt32Bits(Convert.ToSingle(value))); }
-                else { w.U8(8); w.U64(BitConverter.DoubleToUInt64Bits(Convert.ToDouble(value))); }
-                break;
+            case FltN: w.U8(8); w.U64(BitConverter.DoubleToUInt64Bits(Convert.ToDouble(value))); break;
             case DateTimeN:
-                DateTime dt = value switch { DateOnly d => d.ToDateTime(TimeOnly.MinValue), DateTimeOffset o => o.DateTime,
-                    _ => Convert.ToDateTime(value) };
+                DateTime dt = Convert.ToDateTime(value);
                 int days = (dt.Date - Base1900).Days;
                 long ticks = (long)Math.Round(dt.TimeOfDay.TotalMilliseconds * 0.3);
                 if (ticks >= 25920000) { days++; ticks = 0; }
@@ -159,7 +113,7 @@ sealed class TdsType
                 break;
             default:
                 byte[] data = value is byte[] b ? b
-                    : Type is VarChar or Char ? Encoding.Latin1.GetBytes(Convert.ToString(value))
+                    : Type == VarChar ? Encoding.Latin1.GetBytes(Convert.ToString(value))
                     : Encoding.Unicode.GetBytes(Convert.ToString(value));
                 if (IsPlp)
                 {
