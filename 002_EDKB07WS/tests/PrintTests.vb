@@ -1,15 +1,13 @@
 ''' <summary>Job 6: the print-ready PDF of RCVerarbeitung.PrintJobF, through remoting.</summary>
 <Collection("Service")>
 Public Class PrintTests
-    Private Shared ReadOnly m_random As New Random
-
     Private Shared Function Print() As RCVerarbeitung
         Return CType(Activator.GetObject(GetType(RCVerarbeitung), ServiceUrl()), RCVerarbeitung)
     End Function
 
     ''' <summary>An order of its print job with three document pages; returns the order number.</summary>
     Private Shared Function NewOrder(ByVal werbung As Boolean, ByRef job As Integer) As Integer
-        Dim alnr As Integer = m_random.Next(100000, 999999)
+        Dim alnr As Integer = NewNumber()
         Dim quittung As String = "Q" & alnr
         job = CInt(Scalar("edoka", "insert into edex_bl_druckjob (tgnummer, pdfdokument) values (@p0, @p1) returning druckjobnr", NewTgNummer(), MakePdf("Dok1", "Dok2", "Dok3")))
         Query("edoka", "insert into edex_bl_auftrag (alnr, druckjobnr, dokumentid_quittung) values (@p0, @p1, @p2)", alnr, job, quittung)
@@ -45,7 +43,7 @@ Public Class PrintTests
 
     <Fact>
     Public Sub PrintJobF_of_an_unknown_order_stores_nothing_and_logs_the_error()
-        Dim alnr As Integer = m_random.Next(100000, 999999)
+        Dim alnr As Integer = NewNumber()
         Dim eventLog As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE").Substring("local:".Length)
 
         Print().PrintJobF(alnr, 0)

@@ -57,8 +57,13 @@ Module TestSupport
         Return If(table.Rows.Count = 0, Nothing, table.Rows(0)(0))
     End Function
 
+    ''' <summary>A six-digit number for the keys of a test's own rows.</summary>
+    Function NewNumber() As Integer
+        Return m_random.Next(100000, 999999)
+    End Function
+
     Function NewTgNummer() As String
-        Return "TG" & m_random.Next(100000, 999999)
+        Return "TG" & NewNumber()
     End Function
 
     Function LastEntryNumber() As Integer

@@ -203,7 +203,7 @@ sealed class Session(TcpClient client, string pgBase)
         try
         {
             if (proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
-{
+            {
                 // Options set inside sp_executesql end with it, as in SQL Server.
                 var (savedFmtOnly, savedBrowse) = (fmtOnly, browse);
                 try { Execute((string)ps[0].Value, ps.Skip(2).ToList(), w, TdsWriter.DoneInProc); }
@@ -350,23 +350,18 @@ sealed class Session(TcpClient client, string pgBase)
         using var cmd = Command(sql, inputs);
         using var reader = cmd.ExecuteReader();
         var outputs = ps.Where(p => p.Output).ToList();
-        foreach (var p in outputs) p.Value = DBNull.Value;
-        var columns = new List<int>();
-        for (int i = 0; i < reader.FieldCount; i++)
-        {
-            if (reader.GetDataTypeName(i) == "void") continue;
-            if (!outputs.Any(p => p.Name.TrimStart('@').Equals(reader.GetName(i), StringComparison.OrdinalIgnoreCase)))
-                columns.Add(i);
-        }
+        var outputColumns = outputs.Select(p => Enumerable.Range(0, reader.FieldCount)
+            .FirstOrDefault(i => p.Name.TrimStart('@').Equals(reader.GetName(i), StringComparison.OrdinalIgnoreCase), -1)).ToList();
+        var columns = Enumerable.Range(0, reader.FieldCount)
+            .Where(i => reader.GetDataTypeName(i) != "void" && !outputColumns.Contains(i)).ToList();
         var types = columns.Count > 0 ? WriteMetadata(reader, w, columns) : null;
+        foreach (var p in outputs) p.Value = DBNull.Value;
         long rows = 0;
         while (reader.Read())
         {
             if (rows == 0)
-                foreach (var p in outputs)
-                    for (int i = 0; i < reader.FieldCount; i++)
-                        if (p.Name.TrimStart('@').Equals(reader.GetName(i), StringComparison.OrdinalIgnoreCase))
-                            p.Value = reader.GetValue(i);
+                for (int o = 0; o < outputs.Count; o++)
+                    if (outputColumns[o] >= 0) outputs[o].Value = reader.GetValue(outputColumns[o]);
             if (types != null)
             {
                 w.U8(0xD1);
