@@ -17,6 +17,6 @@ for tests in 002_EDKB07WS/tests/bin/Debug/net48/EDKB07WS.Tests.dll 001_DataAcces
     passed=$((passed + $(grep -o ' passed="[0-9]*"' "$tests.xml" | grep -o '[0-9]*' | head -1)))
     failed=$((failed + $(grep -o ' failed="[0-9]*"' "$tests.xml" | grep -o '[0-9]*' | head -1)))
 done
-[ "$standin" = started ] && pkill -f "SqlServer.dll 1433"
+[ "$standin" = started ] && kill "$(cat /tmp/sqlserver-standin.pid)"
 echo "$passed passed, $failed failed"
 exit $status

@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts PostgreSQL and the SQL Server stand-in (stubs/SqlServer, port 1433) where they are not
 # running, and creates the databases edoka, journale and bms from their schema files where they do
-# not exist. With --fresh the databases are made anew.
+# not exist. With --fresh the databases are made anew. The id of a stand-in that it starts goes to
+# /tmp/sqlserver-standin.pid.
 set -eu
 top=$(cd "$(dirname "$0")/.." && pwd)
 if ! pg_lsclusters -h | grep -q online; then
@@ -23,5 +24,6 @@ if ! (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; then
     stub=$top/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll
     [ -f "$stub" ] || dotnet build "$top/stubs/SqlServer" -nologo -v q
     nohup dotnet "$stub" 1433 > /tmp/sqlserver-standin.log 2>&1 &
+    echo $! > /tmp/sqlserver-standin.pid
     for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 0.2; done
 fi

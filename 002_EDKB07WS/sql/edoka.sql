@@ -5,9 +5,13 @@ create schema if not exists dbo;
 do $$ begin execute format('alter database %I set search_path = dbo', current_database()); end $$;
 set search_path = dbo;
 
+-- The user id and the document ids are compared without regard to case, as under SQL Server's
+-- default collation.
+create collation ci (provider = icu, locale = 'und-u-ks-level2', deterministic = false);
+
 create table edex_bl_druckjob (
     druckjobnr serial primary key,
-    tgnummer varchar(20),
+    tgnummer varchar(20) collate ci,
     erstellt_am timestamp(0) default now(),
     filetimestamp varchar(14),
     status int default 0,
@@ -52,13 +56,13 @@ create table edex_bl_vertrag (
 );
 
 create table dokument (
-    dokumentid varchar(50) primary key,
+    dokumentid varchar(50) collate ci primary key,
     dokumentname varchar(255)
 );
 
 -- The stored file stands in the second column.
 create table doks (
-    dokumentid varchar(50) primary key,
+    dokumentid varchar(50) collate ci primary key,
     dokument bytea
 );
 

@@ -1,6 +1,6 @@
 -- The journale database of EDKB07WS (the journal that clsLog writes), for PostgreSQL behind the
 -- SQL Server stand-in. A stored procedure is a function; its output parameters are the columns of
--- the same name.
+-- the same name, and the rows of its refcursor column are its result set.
 create schema if not exists dbo;
 do $$ begin execute format('alter database %I set search_path = dbo', current_database()); end $$;
 set search_path = dbo;
@@ -43,17 +43,19 @@ begin
     ierrorcode := 0;
 end $$ language plpgsql;
 
-create function pr_journal_selectone(ijournalnr int) returns table (journalnr int, applikationnr int,
-    start timestamp, ende timestamp, fehlerhaft boolean, fehlerbeschreibung varchar, ierrorcode int) as $$
-    select j.journalnr, j.applikationnr, j.start, j.ende, j.fehlerhaft, j.fehlerbeschreibung, 0
-    from journal j where j.journalnr = ijournalnr
-$$ language sql;
+create function pr_journal_selectone(ijournalnr int, out result refcursor, out ierrorcode int) as $$
+begin
+    open result for select j.journalnr, j.applikationnr, j.start, j.ende, j.fehlerhaft, j.fehlerbeschreibung
+    from journal j where j.journalnr = ijournalnr;
+    ierrorcode := 0;
+end $$ language plpgsql;
 
-create function pr_journal_selectall() returns table (journalnr int, applikationnr int, start timestamp,
-    ende timestamp, fehlerhaft boolean, fehlerbeschreibung varchar, ierrorcode int) as $$
-    select j.journalnr, j.applikationnr, j.start, j.ende, j.fehlerhaft, j.fehlerbeschreibung, 0
-    from journal j order by j.journalnr
-$$ language sql;
+create function pr_journal_selectall(out result refcursor, out ierrorcode int) as $$
+begin
+    open result for select j.journalnr, j.applikationnr, j.start, j.ende, j.fehlerhaft, j.fehlerbeschreibung
+    from journal j order by j.journalnr;
+    ierrorcode := 0;
+end $$ language plpgsql;
 
 create function pr_journaleintrag_insert(ijournalnr int, seintrag text, dadatumzeit timestamp,
     out ijournaleintragnr int, out ierrorcode int) as $$
@@ -77,14 +79,16 @@ begin
     ierrorcode := 0;
 end $$ language plpgsql;
 
-create function pr_journaleintrag_selectone(ijournaleintragnr int) returns table (journaleintragnr int,
-    journalnr int, eintrag varchar, datumzeit timestamp, ierrorcode int) as $$
-    select e.journaleintragnr, e.journalnr, e.eintrag, e.datumzeit, 0
-    from journaleintrag e where e.journaleintragnr = $1
-$$ language sql;
+create function pr_journaleintrag_selectone(ijournaleintragnr int, out result refcursor, out ierrorcode int) as $$
+begin
+    open result for select e.journaleintragnr, e.journalnr, e.eintrag, e.datumzeit
+    from journaleintrag e where e.journaleintragnr = $1;
+    ierrorcode := 0;
+end $$ language plpgsql;
 
-create function pr_journaleintrag_selectall() returns table (journaleintragnr int, journalnr int,
-    eintrag varchar, datumzeit timestamp, ierrorcode int) as $$
-    select e.journaleintragnr, e.journalnr, e.eintrag, e.datumzeit, 0
-    from journaleintrag e order by e.journaleintragnr
-$$ language sql;
+create function pr_journaleintrag_selectall(out result refcursor, out ierrorcode int) as $$
+begin
+    open result for select e.journaleintragnr, e.journalnr, e.eintrag, e.datumzeit
+    from journaleintrag e order by e.journaleintragnr;
+    ierrorcode := 0;
+end $$ language plpgsql;

@@ -35,6 +35,16 @@ Public Class ColdReturnTests
     End Sub
 
     <Fact>
+    Public Sub A_ret_file_finds_a_job_whose_user_id_is_stored_in_lower_case()
+        Dim tg As String = NewTgNummer()
+        Dim job As Integer = NewJob(LCase(tg))
+        Deliver(tg, "00", "OK" & vbLf)
+
+        Assert.True(WaitUntil(Function() Status(job) = 2))
+        Assert.Equal(m_pdf, CType(Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job), Byte()))
+    End Sub
+
+    <Fact>
     Public Sub A_ret_file_of_a_part_stores_the_pdf_in_the_part_row()
         Dim tg As String = NewTgNummer()
         Dim job As Integer = NewJob(tg)

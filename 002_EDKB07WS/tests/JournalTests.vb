@@ -50,8 +50,20 @@ Public Class JournalTests
             Assert.Equal("EDKB07: nach Update", Entry(number).SelectOne().Rows(0)("eintrag"))
 
             Entry(number).Delete()
-            Dim entries As DataTable = New edokadb.clsJournaleintrag With {.cpMainConnectionProvider = conn_journale}.SelectAll()
-            Assert.False(entries.Rows.Cast(Of DataRow).Any(Function(r) CInt(r("journaleintragnr")) = number))
+            Assert.Equal(0, Entry(number).SelectOne().Rows.Count)
+        Finally
+            conn_journale.CloseConnection(True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SelectOne_of_a_journal_that_does_not_exist_returns_an_empty_table()
+        Dim journal As New edokadb.clsJournal
+        journal.cpMainConnectionProvider = conn_journale
+        journal.iJournalnr = -1
+        conn_journale.OpenConnection()
+        Try
+            Assert.Equal(0, journal.SelectOne().Rows.Count)
         Finally
             conn_journale.CloseConnection(True)
         End Try

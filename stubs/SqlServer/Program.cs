@@ -147,7 +147,8 @@ sealed class Session(TcpClient client, string pgBase)
         string database = r.Chars(dbLength);
         try
         {
-            pg = new NpgsqlConnection(new NpgsqlConnectionStringBuilder(pgBase) { Database = database }.ConnectionString);
+            // Every login gets a connection of its own, as every login to SQL Server gets a session.
+            pg = new NpgsqlConnection(new NpgsqlConnectionStringBuilder(pgBase) { Database = database, Pooling = false }.ConnectionString);
             pg.Open();
         }
         catch (Exception ex)
@@ -341,27 +342,34 @@ sealed class Session(TcpClient client, string pgBase)
     /// <summary>
     /// A stored procedure is a PostgreSQL function called with its input parameters by name. Each
     /// output parameter takes the column of its name from the first row; the other columns, if
-    /// any, are the result set.
+    /// any, are the result set. A column of type refcursor is not sent: the rows of the cursor that
+    /// it names are a result set, so a function can set output parameters also when it has no rows.
     /// </summary>
     void CallProcedure(string proc, List<Param> ps, TdsWriter w)
     {
         var inputs = ps.Where(p => !p.Output).ToList();
         string sql = $"select * from {Unquote(proc)}({string.Join(", ", inputs.Select(p => $"{p.Name.TrimStart('@')} => {p.Name}"))})";
+        using var transaction = pg.BeginTransaction();   // the function's cursors live until it ends
         using var cmd = Command(sql, inputs);
         using var reader = cmd.ExecuteReader();
         var outputs = ps.Where(p => p.Output).ToList();
         var outputColumns = outputs.Select(p => Enumerable.Range(0, reader.FieldCount)
             .FirstOrDefault(i => p.Name.TrimStart('@').Equals(reader.GetName(i), StringComparison.OrdinalIgnoreCase), -1)).ToList();
+        var cursorColumns = Enumerable.Range(0, reader.FieldCount).Where(i => reader.GetDataTypeName(i) == "refcursor").ToList();
         var columns = Enumerable.Range(0, reader.FieldCount)
-            .Where(i => reader.GetDataTypeName(i) != "void" && !outputColumns.Contains(i)).ToList();
+            .Where(i => reader.GetDataTypeName(i) != "void" && !outputColumns.Contains(i) && !cursorColumns.Contains(i)).ToList();
         var types = columns.Count > 0 ? WriteMetadata(reader, w, columns) : null;
         foreach (var p in outputs) p.Value = DBNull.Value;
+        var cursors = new List<string>();
         long rows = 0;
         while (reader.Read())
         {
             if (rows == 0)
+            {
                 for (int o = 0; o < outputs.Count; o++)
                     if (outputColumns[o] >= 0) outputs[o].Value = reader.GetValue(outputColumns[o]);
+                cursors.AddRange(cursorColumns.Select(reader.GetString));
+            }
             if (types != null)
             {
                 w.U8(0xD1);
@@ -370,5 +378,8 @@ sealed class Session(TcpClient client, string pgBase)
             rows++;
         }
         if (types != null) w.DoneToken(TdsWriter.DoneInProc, (ushort)(TdsWriter.More | TdsWriter.Count), rows);
+        reader.Close();
+        foreach (var cursor in cursors) ExecuteStatements($"fetch all from \"{cursor}\"", new List<Param>(), w, TdsWriter.DoneInProc);
+        transaction.Commit();
     }
 }
