@@ -13,6 +13,10 @@ Public Class ColdReturnTests
         Return CInt(Scalar("edoka", "select status from edex_bl_druckjob where druckjobnr = @p0", job))
     End Function
 
+    Private Shared Function JobPdf(ByVal job As Integer) As Object
+        Return Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job)
+    End Function
+
     Private Shared Function ColdFile(ByVal name As String) As String
         Return Path.Combine(Setting("ColdOutputFolder"), name)
     End Function
@@ -29,7 +33,7 @@ Public Class ColdReturnTests
         Deliver(tg, "00", "OK" & vbLf)
 
         Assert.True(WaitUntil(Function() Status(job) = 2))
-        Assert.Equal(m_pdf, CType(Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job), Byte()))
+        Assert.Equal(m_pdf, CType(JobPdf(job), Byte()))
         Assert.False(File.Exists(ColdFile(tg & "00" & Stamp & ".ret")))
         Assert.False(File.Exists(ColdFile(tg & "00" & Stamp & ".ret_done")))
     End Sub
@@ -41,7 +45,7 @@ Public Class ColdReturnTests
         Deliver(tg, "00", "OK" & vbLf)
 
         Assert.True(WaitUntil(Function() Status(job) = 2))
-        Assert.Equal(m_pdf, CType(Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job), Byte()))
+        Assert.Equal(m_pdf, CType(JobPdf(job), Byte()))
     End Sub
 
     <Fact>
@@ -53,7 +57,7 @@ Public Class ColdReturnTests
 
         Assert.True(WaitUntil(Function() Status(job) = 2))
         Assert.Equal(m_pdf, CType(Scalar("edoka", "select pdfdokument from edex_bl_druckjob_part where druckjobnr = @p0 and partno = 1", job), Byte()))
-        Assert.IsType(Of DBNull)(Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job))
+        Assert.IsType(Of DBNull)(JobPdf(job))
     End Sub
 
     <Fact>
@@ -63,7 +67,7 @@ Public Class ColdReturnTests
         Deliver(tg, "00", "")
 
         Assert.True(WaitUntil(Function() Status(job) = 3))
-        Assert.IsType(Of DBNull)(Scalar("edoka", "select pdfdokument from edex_bl_druckjob where druckjobnr = @p0", job))
+        Assert.IsType(Of DBNull)(JobPdf(job))
     End Sub
 
     <Fact>
