@@ -89,18 +89,20 @@ namespace DataAccess
         {
             try
             {
-                System.IO.FileStream fs = new System.IO.FileStream(filePath, System.IO.FileMode.Append,
-                                                                   System.IO.FileAccess.Write);
-                System.IO.StreamWriter sw = new System.IO.StreamWriter(fs);
-                // The stream was opened in Append mode, so it is already positioned at the end.
-                sw.BaseStream.Seek(0, System.IO.SeekOrigin.End);
-                sw.WriteLine("Datum:   " + DateTime.Now);
-                sw.WriteLine("Betreff: " + subject);
-                sw.WriteLine("Meldung: " + message);
-                sw.WriteLine("-------------------------------------------");
-                // Closing the writer flushes the buffered text and closes the file stream; on an
-                // exception before this point the file handle is left to the garbage collector.
-                sw.Close();
+                using (System.IO.FileStream fs = new System.IO.FileStream(filePath, System.IO.FileMode.Append,
+                                                                          System.IO.FileAccess.Write))
+                using (System.IO.StreamWriter sw = new System.IO.StreamWriter(fs))
+                {
+                    // The stream was opened in Append mode, so it is already positioned at the end.
+                    sw.BaseStream.Seek(0, System.IO.SeekOrigin.End);
+                    sw.WriteLine("Datum:   " + DateTime.Now);
+                    sw.WriteLine("Betreff: " + subject);
+                    sw.WriteLine("Meldung: " + message);
+                    sw.WriteLine("-------------------------------------------");
+                    // Closing the writer flushes the buffered text and closes the file stream; on an
+                    // exception the using blocks close the file as well.
+                    sw.Close();
+                }
             }
             catch (Exception ex)
             {
