@@ -45,6 +45,9 @@ Module ModPrintjob
       ' then logs it and the job returns False.
       dokumentid = TmpData.Rows(0)("dokumentid_quittung")
 
+      ' 14-digit timestamp shared by all work file names of this job, so two jobs for the same
+      ' dokumentid within one second get the same names.
+      DokPrefix = Format(Now, "yyyyMMddHHmmss")
       ' Right(..., 5) keys the layout on the last five characters, e.g. "Vertrag.docx" gives
       ' ".DOCX", while "Vertrag.doc" gives "G.DOC" and falls to Case Else.
       Dim extension As String = UCase(Right(Get_Filename(dokumentid), 5))
@@ -69,9 +72,6 @@ Module ModPrintjob
           Dokumentname_Summary = DokPrefix & "_" & dokumentid & "_Su.doc"
       End Select
 
-      ' 14-digit timestamp shared by all work file names of this job, so two jobs for the same
-      ' dokumentid within one second get the same names.
-      DokPrefix = Format(Now, "yyyyMMddHHmmss")
       Dokumentname_Quittung_PS = DokPrefix & "_" & dokumentid & ".ps"
       Dokumentname_Quittung_PDF = DokPrefix & "_" & dokumentid & ".pdf"
       Dokumentname_Summary_PS = DokPrefix & "_" & dokumentid & "_Su.ps"
@@ -193,20 +193,23 @@ Module ModPrintjob
       Dim Cb = New System.Data.SqlClient.SqlCommandBuilder(DbDataAdapter)
       DbDataSet = New System.Data.DataSet
 
-      FileStream = New System.IO.FileStream(Workverzeichnis & "Done_" & Dokumentname_Dokumente_PDF, IO.FileMode.OpenOrCreate, IO.FileAccess.Read)
-      ReDim b(FileStream.Length)
+      FileStream = New System.IO.FileStream(Workverzeichnis & "Done_" & Dokumentname_Dokumente_PDF, IO.FileMode.Open, IO.FileAccess.Read)
+      ReDim b(FileStream.Length - 1)
       FileStream.Read(b, 0, FileStream.Length)
       FileStream.Close()
 
       DbConnection.Open()
-      DbDataAdapter.Fill(DbDataSet, "edex_bl_druckjob")
-      ' Rows(0) expects the print job row to exist; without it this throws to Print_Docs.
-      DbDataSet.Tables("edex_bl_druckjob").Rows(0)("pdfdokument_aufbereitet") = b
-      DbDataAdapter.Update(DbDataSet, "edex_bl_druckjob")
+      Try
+        DbDataAdapter.Fill(DbDataSet, "edex_bl_druckjob")
+        ' Rows(0) expects the print job row to exist; without it this throws to Print_Docs.
+        DbDataSet.Tables("edex_bl_druckjob").Rows(0)("pdfdokument_aufbereitet") = b
+        DbDataAdapter.Update(DbDataSet, "edex_bl_druckjob")
+      Finally
+        DbConnection.Close()
+      End Try
       FileStream = Nothing
       DbDataSet = Nothing
       DbDataAdapter = Nothing
-      DbConnection.Close()
       DbConnection = Nothing
     Else
       DbConnection = New System.Data.SqlClient.SqlConnection(sConnectionString)
@@ -214,19 +217,22 @@ Module ModPrintjob
       Dim Cb = New System.Data.SqlClient.SqlCommandBuilder(DbDataAdapter)
       DbDataSet = New System.Data.DataSet
 
-      FileStream = New System.IO.FileStream(Workverzeichnis & "Done_" & Dokumentname_Dokumente_PDF, IO.FileMode.OpenOrCreate, IO.FileAccess.Read)
-      ReDim b(FileStream.Length)
+      FileStream = New System.IO.FileStream(Workverzeichnis & "Done_" & Dokumentname_Dokumente_PDF, IO.FileMode.Open, IO.FileAccess.Read)
+      ReDim b(FileStream.Length - 1)
       FileStream.Read(b, 0, FileStream.Length)
       FileStream.Close()
 
       DbConnection.Open()
-      DbDataAdapter.Fill(DbDataSet, "edex_bl_druckjob_part")
-      DbDataSet.Tables("edex_bl_druckjob_part").Rows(0)("pdfdokument_aufbereitet") = b
-      DbDataAdapter.Update(DbDataSet, "edex_bl_druckjob_part")
+      Try
+        DbDataAdapter.Fill(DbDataSet, "edex_bl_druckjob_part")
+        DbDataSet.Tables("edex_bl_druckjob_part").Rows(0)("pdfdokument_aufbereitet") = b
+        DbDataAdapter.Update(DbDataSet, "edex_bl_druckjob_part")
+      Finally
+        DbConnection.Close()
+      End Try
       FileStream = Nothing
       DbDataSet = Nothing
       DbDataAdapter = Nothing
-      DbConnection.Close()
       DbConnection = Nothing
     End If
 
@@ -254,14 +260,15 @@ Module ModPrintjob
       Case ".DOTX"
         FileCopy(Vorlagenverzeichnis & "SummaryLyt.dotx", Workverzeichnis & Dokumentname_Summary)
       Case ".DOTM"
-        FileCopy(Vorlagenverzeichnis & "SummaryLyt.dotx", Workverzeichnis & Dokumentname_Summary)
+        FileCopy(Vorlagenverzeichnis & "SummaryLyt.dotm", Workverzeichnis & Dokumentname_Summary)
       Case ".DOCM"
         FileCopy(Vorlagenverzeichnis & "SummaryLyt.docm", Workverzeichnis & Dokumentname_Summary)
       Case Else
         FileCopy(Vorlagenverzeichnis & "SummaryLyt.doc", Workverzeichnis & Dokumentname_Summary)
     End Select
-    Get_Quittung()
-    Get_Dokumente(partno)
+    ' The Quittung is merged only for partno 0, so only there does a failed fetch stop the job.
+    If Not Get_Quittung() And partno = 0 Then Throw New Exception("Dokumente_Bereitstellen::Get_Quittung::Error occured.")
+    If Not Get_Dokumente(partno) Then Throw New Exception("Dokumente_Bereitstellen::Get_Dokumente::Error occured.")
 
   End Sub
 
@@ -287,13 +294,14 @@ Module ModPrintjob
       dataadapter.Fill(dataset, "docs")
       ' Item(1) is the second column of Select *, so this depends on the column order of doks.
       Dim b As Byte() = dataset.Tables(0).Rows(0).Item(1)
-      Dim Laenge As Long = UBound(b)
-      Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Quittung, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+      Dim Laenge As Long = b.Length
+      Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Quittung, IO.FileMode.Create, IO.FileAccess.Write)
       fs.Write(b, 0, Laenge)
       fs.Close()
 
     Catch ex As Exception
       m_log.Log("ModPrintJob:Get_Quittung:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.ErrorEntry)
+      connection.Close()
       Return False
     End Try
 
@@ -330,13 +338,14 @@ Module ModPrintjob
 
         'Ausgabe der Datendaten aufs Drucken
         Dim b As Byte() = dataset.Tables(0).Rows(0).Item("pdfdokument")
-        Dim Laenge As Long = UBound(b)
-        Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Dokumente_PDF, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+        Dim Laenge As Long = b.Length
+        Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Dokumente_PDF, IO.FileMode.Create, IO.FileAccess.Write)
         fs.Write(b, 0, Laenge)
         fs.Close()
 
       Catch ex As Exception
         m_log.Log("ModPrintJob:Get_Dokumente:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.ErrorEntry)
+        connection.Close()
         Return False
       End Try
 
@@ -358,13 +367,14 @@ Module ModPrintjob
 
         'Ausgabe der Datendaten aufs Drucken
         Dim b As Byte() = dataset.Tables(0).Rows(0)("pdfdokument")
-        Dim Laenge As Long = UBound(b)
-        Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Dokumente_PDF, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+        Dim Laenge As Long = b.Length
+        Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Dokumente_PDF, IO.FileMode.Create, IO.FileAccess.Write)
         fs.Write(b, 0, Laenge)
         fs.Close()
 
       Catch ex As Exception
         m_log.Log("ModPrintJob:Get_Dokumente:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.ErrorEntry)
+        connection.Close()
         Return False
       End Try
 

@@ -56,6 +56,8 @@ Public NotInheritable Class RCVerarbeitung
             ' timestamp.
             sfiletimestamp = sNow
         Catch ex As Exception
+            conn.Close()
+            com.Parameters.Clear()
             m_log.InsertJournale("EDKB07: Fehler beim Auslesen von UserID und Erstelltam-Datum " & Now() & " Error: " & ex.Message & " DruckjobID: " & DruckjobID, clsLog.Enum_InfoTyp.Warnung)
         End Try
         ' Test mode writes only a marker file and leaves the job status unchanged.
@@ -78,6 +80,8 @@ Public NotInheritable Class RCVerarbeitung
                 com.Parameters.Clear()
             Catch ex As Exception
                 m_log.InsertJournale("EDKB07: Fehler bei Übergabe des Parameterfiles an Cold " & Now() & " Error: " & ex.Message & " DruckjobID: " & DruckjobID, clsLog.Enum_InfoTyp.Warnung)
+                conn.Close()
+                com.Parameters.Clear()
 
                 com.CommandText = "SP_EDEX_BL_UPDATE_DRUCK_StatusByID"
                 com.CommandType = CommandType.StoredProcedure
@@ -135,9 +139,10 @@ Public NotInheritable Class RCVerarbeitung
                 End If
 
                 Try
-                    ' If this read fails, druckbareID keeps the previous row's value.
+                    ' If this read fails, druckbareID is empty.
                     druckbareID = dt_dokumentid.Rows(i).Item("nrpar00")
                 Catch ex As Exception
+                    druckbareID = ""
                     Globals.m_log.Log("RCVerarbeitung:Create_Printjob:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.Error)
                 End Try
 
@@ -183,6 +188,7 @@ Public NotInheritable Class RCVerarbeitung
                 dt_dokumentid.Dispose()
             End If
         Catch ex As Exception
+            If mypfile IsNot Nothing Then mypfile.Close()
             m_log.InsertJournale("EDKB07: Fehler bei Create_Printjob " & Now() & " Error: " & ex.Message & " DruckjobID: " & druckjobid, clsLog.Enum_InfoTyp.Warnung)
         Finally
             Try

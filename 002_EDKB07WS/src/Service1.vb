@@ -274,7 +274,11 @@ Public Class Service1
     ''' </summary>
     Private Sub fwInput_Created(ByVal sender As System.Object, ByVal e As System.IO.FileSystemEventArgs) Handles fwinput.Created
         Threading.Thread.Sleep(5000)
-        CheckForRetFiles()
+        Try
+            CheckForRetFiles()
+        Catch ex As Exception
+            m_log.Log("Service1:fwInput_Created:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.LogError)
+        End Try
     End Sub
 
     ''' <summary>
@@ -295,11 +299,12 @@ Public Class Service1
                 If IO.File.Exists(fi.FullName) Then
                     fullpath = fi.FullName
                     Try
-                        ' A failed rename is only logged, and processing continues with the
-                        ' "_done" name.
+                        ' A failed rename is logged. Without a "_done" file, the file waits for a
+                        ' later scan.
                         Rename(fullpath, fullpath & "_done")
                     Catch ex As Exception
                         m_log.Log("Service1:CheckForRetFiles:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.LogError)
+                        If Not IO.File.Exists(fullpath & "_done") Then Continue For
                     End Try
 
                     fname = fi.Name & "_done"
@@ -314,6 +319,7 @@ Public Class Service1
                         Rename(fullpath, fullpath & "_done")
                     Catch ex As Exception
                         m_log.Log("Service1:CheckForFailedFiles:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.LogError)
+                        If Not IO.File.Exists(fullpath & "_done") Then Continue For
                     End Try
 
                     fname = fi.Name & "_done"
@@ -362,16 +368,18 @@ Public Class Service1
             sqlComm.Connection = sqlConn
 
             sqlConn.Open()
-            Dim read As SqlDataReader = sqlComm.ExecuteReader()
-            ' If several rows come back, the last one wins. If none do, the count and partner
-            ' number stay 0 and the short name stays "".
-            While read.Read()
-                AnzahlDokumente = CInt(read("anzahl_dokumente"))
-                PartnerNr = CInt(read("nrpar00"))
-                PartnerKurzname = CStr(read("BKPAR00"))
-            End While
-
-            sqlConn.Close()
+            Try
+                Dim read As SqlDataReader = sqlComm.ExecuteReader()
+                ' If several rows come back, the last one wins. If none do, the count and partner
+                ' number stay 0 and the short name stays "".
+                While read.Read()
+                    AnzahlDokumente = CInt(read("anzahl_dokumente"))
+                    PartnerNr = CInt(read("nrpar00"))
+                    PartnerKurzname = CStr(read("BKPAR00"))
+                End While
+            Finally
+                sqlConn.Close()
+            End Try
             sqlComm.Parameters.Clear()
             oVerarbeitung = New Verarbeitung()
             sr.Close()
@@ -411,12 +419,14 @@ Public Class Service1
                 sqlComm.Parameters.Clear()
             End If
         Else
+            sr.Close()
             myLog.InsertJournale("EDKB07_BL: Fehler von Cold " & Now & " TGNr: " & TGNr & " Erstelltam: " & timestmp, clsLog.Enum_InfoTyp.Keine)
             sqlComm.CommandText = "SP_EDEX_BL_UPDATE_DRUCK_Status"
             sqlComm.CommandType = CommandType.StoredProcedure
             sqlComm.Parameters.AddWithValue("@Status", 3)
             sqlComm.Parameters.AddWithValue("@Userid", TGNr)
             sqlComm.Parameters.AddWithValue("@erstelltam", timestmp)
+            sqlComm.Parameters.AddWithValue("@part", Val(part))
             sqlComm.Connection = sqlConn
             sqlConn.Open()
             sqlComm.ExecuteNonQuery()

@@ -33,16 +33,19 @@ Public Class Verarbeitung
                 fileDruckjob.Read(byteimageDruckjob, 0, CInt(fileDruckjob.Length))
                 fileDruckjob.Close()
                 SQLcn.Open()
-                xxDA_Druckjob.Fill(ds_Druckjob, "edex_bl_druckjob")
-                ' If no row matches, Rows(0) throws and the method returns False. If several
-                ' match, only the first is updated.
-                ds_Druckjob.Tables("edex_bl_druckjob").Rows(0)("pdfdokument") = byteimageDruckjob
-                xxDA_Druckjob.Update(ds_Druckjob, "edex_bl_druckjob")
+                Try
+                    xxDA_Druckjob.Fill(ds_Druckjob, "edex_bl_druckjob")
+                    ' If no row matches, Rows(0) throws and the method returns False. If several
+                    ' match, only the first is updated.
+                    ds_Druckjob.Tables("edex_bl_druckjob").Rows(0)("pdfdokument") = byteimageDruckjob
+                    xxDA_Druckjob.Update(ds_Druckjob, "edex_bl_druckjob")
+                Finally
+                    SQLcn.Close()
+                End Try
 
                 fileDruckjob = Nothing
                 ds_Druckjob = Nothing
                 xxDA_Druckjob = Nothing
-                SQLcn.Close()
                 SQLcn = Nothing
 
 
@@ -85,14 +88,17 @@ Public Class Verarbeitung
             file.Read(byteimage, 0, CInt(file.Length))
             file.Close()
             SQLc.Open()
-            xxDAp.Fill(dsp, "edex_bl_druckjob_part")
-            dsp.Tables("edex_bl_druckjob_part").Rows(0)("pdfdokument") = byteimage
-            xxDAp.Update(dsp, "edex_bl_druckjob_part")
+            Try
+                xxDAp.Fill(dsp, "edex_bl_druckjob_part")
+                dsp.Tables("edex_bl_druckjob_part").Rows(0)("pdfdokument") = byteimage
+                xxDAp.Update(dsp, "edex_bl_druckjob_part")
+            Finally
+                SQLc.Close()
+            End Try
 
             file = Nothing
             dsp = Nothing
             xxDAp = Nothing
-            SQLc.Close()
             SQLc = Nothing
 
             System.IO.File.Delete(Globals.TempPath & "\" & TGNr & sPartNo & timestmp & "_summary.pdf")

@@ -91,13 +91,13 @@ Module modMehrfachdruck
                     print_title = "0" & print_title
                 Loop
 
-                ' If PartnerNr throws, the error is logged and sPartnerNr keeps the previous
-                ' document's number, or "" for the first one.
+                ' If PartnerNr throws, the error is logged and sPartnerNr is "".
                 Try
                     'PartnerNr nochmals separat abfangen
                     'wegen Ausnahme bei ZVPapier-Ablage
                     sPartnerNr = genDok.PartnerNr
                 Catch ex As Exception
+                    sPartnerNr = ""
                     m_log.Log("modMehrfachdruck:gen_txtfile:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.Fehler)
                 End Try
 
@@ -118,6 +118,7 @@ Module modMehrfachdruck
             Next
             t.Close()
         Catch ex As Exception
+            If t IsNot Nothing Then t.Close()
             log.InsertJournale("EDKB07: Fehler bei der Erstellung des TXT-Files (Mehrfachdruck) " & Now & " Error: " & ex.Message & " DruckjobID: " & iJobID, clsLog.Enum_InfoTyp.Warnung)
             bError = True
         Finally
@@ -141,10 +142,8 @@ Module modMehrfachdruck
             sRet = sOrgString.Replace("##PartnerNR##", snrpar00)
             sRet = sRet.Replace("##DokID##", gendok.DokumentId)
             If gendok.Typ = clsMehrfachdruck_Data.Enum_Typ.ZV Then
-                ' For ZV only the first 6 characters are used. A shorter DokumentTyp throws, and
-                ' the line is then written with ##DokTyp## and the later placeholders left
-                ' unreplaced.
-                sRet = sRet.Replace("##DokTyp##", gendok.DokumentTyp.Substring(0, 6))
+                ' For ZV only the first 6 characters are used; a shorter DokumentTyp is used whole.
+                sRet = sRet.Replace("##DokTyp##", Left(gendok.DokumentTyp, 6))
             Else
                 sRet = sRet.Replace("##DokTyp##", gendok.DokumentTyp)
             End If
@@ -193,7 +192,7 @@ Module modMehrfachdruck
                     myFile = New FileStream(Global_md_ColdMDOutputFolder & userid & partno & timestamp & ".pdf", FileMode.OpenOrCreate, FileAccess.Read)
                     System.Threading.Thread.Sleep(1000)
 
-                    ReDim myBytes(myFile.Length)
+                    ReDim myBytes(myFile.Length - 1)
                     myFile.Read(myBytes, 0, myFile.Length)
                     'Jetzt File schliessen
                     myFile.Close()

@@ -61,12 +61,14 @@ Public Class ColdReturnTests
     End Sub
 
     <Fact>
-    Public Sub An_empty_ret_file_sets_status_3()
+    Public Sub An_empty_ret_file_of_a_part_sets_status_3_on_the_job_and_the_part()
         Dim tg As String = NewTgNummer()
         Dim job As Integer = NewJob(tg)
-        Deliver(tg, "00", "")
+        Query("edoka", "insert into edex_bl_druckjob_part (druckjobnr, partno, anzahl_dokumente) values (@p0, 1, 3)", job)
+        Deliver(tg, "01", "")
 
         Assert.True(WaitUntil(Function() Status(job) = 3))
+        Assert.Equal(3, CInt(Scalar("edoka", "select status from edex_bl_druckjob_part where druckjobnr = @p0 and partno = 1", job)))
         Assert.IsType(Of DBNull)(JobPdf(job))
     End Sub
 
@@ -77,6 +79,27 @@ Public Class ColdReturnTests
         File.WriteAllText(ColdFile(tg & "01" & Stamp & ".ret"), "OK" & vbLf)
 
         Assert.True(WaitUntil(Function() Status(job) = 3))
+    End Sub
+
+    Private Shared Function EdokaConnections() As Integer
+        Return CInt(Scalar("edoka", "select count(*) from pg_stat_activity where datname = 'edoka'"))
+    End Function
+
+    ''' <summary>No job for part 00, no part row for part 01; the service's pool then serves the next job.</summary>
+    <Fact>
+    Public Sub Pdfs_that_cannot_be_stored_release_their_database_connections()
+        Dim before As Integer = EdokaConnections()
+        Dim tg As String = NewTgNummer()
+        Dim job As Integer = NewJob(tg)
+        Deliver(NewTgNummer(), "00", "OK" & vbLf)
+        Deliver(tg, "01", "OK" & vbLf)
+        Assert.True(WaitUntil(Function() Status(job) = 3))
+
+        Dim nextTg As String = NewTgNummer()
+        Dim nextJob As Integer = NewJob(nextTg)
+        Deliver(nextTg, "00", "OK" & vbLf)
+        Assert.True(WaitUntil(Function() Status(nextJob) = 2))
+        Assert.InRange(EdokaConnections(), 0, before + 1)
     End Sub
 
     <Fact>

@@ -42,6 +42,21 @@ Public Class PrintTests
     End Sub
 
     <Fact>
+    Public Sub PrintJobF_of_documents_that_are_no_pdf_stores_nothing_and_leaves_the_fetched_files_whole()
+        Dim job As Integer
+        Dim alnr As Integer = NewOrder(False, job)
+        Dim documents As Byte() = Text.Encoding.ASCII.GetBytes("no PDF")
+        Query("edoka", "update edex_bl_druckjob set pdfdokument = @p0 where druckjobnr = @p1", documents, job)
+
+        Print().PrintJobF(alnr, 0)
+
+        Assert.IsType(Of DBNull)(Scalar("edoka", "select pdfdokument_aufbereitet from edex_bl_druckjob where druckjobnr = @p0", job))
+        Dim work As String = Setting("Workverzeichnis")
+        Assert.Equal(documents, File.ReadAllBytes(Directory.GetFiles(work, "*_Q" & alnr & "_docs.pdf").Single()))
+        Assert.Equal(New Byte() {1, 2, 3, 4}, File.ReadAllBytes(Directory.GetFiles(work, "*_Q" & alnr & ".docx").Single()))
+    End Sub
+
+    <Fact>
     Public Sub PrintJobF_of_an_unknown_order_stores_nothing_and_logs_the_error()
         Dim alnr As Integer = NewNumber()
         Dim eventLog As String = Environment.GetEnvironmentVariable("MONO_EVENTLOG_TYPE").Substring("local:".Length)

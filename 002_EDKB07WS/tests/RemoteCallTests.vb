@@ -27,7 +27,7 @@ Public Class RemoteCallTests
     <Fact>
     Public Sub GetDokumentBLPDF_writes_the_parameter_files_in_packages_and_sets_status_1()
         Dim tg As String = NewTgNummer()
-        Dim documents = Enumerable.Range(0, 25).Select(Function(i) Tuple.Create(Of Object, String)(If(i Mod 3 = 2, 1, 3), If(i Mod 2 = 0, "123456789", "4711")))
+        Dim documents = Enumerable.Range(0, 25).Select(Function(i) Tuple.Create(Of Object, String)(If(i Mod 3 = 2, 1, 3), If(i = 3, Nothing, If(i Mod 2 = 0, "123456789", "4711"))))
         Dim job As Integer = NewJob(tg, documents)
 
         RemoteService().GetDokumentBLPDF(job)
@@ -37,6 +37,7 @@ Public Class RemoteCallTests
         Assert.Equal("BLDRUCK [-o Dok00000.pdf] [-i where NRPAR00 = '123456789' and NRDOK00 = 'D0']", lines(0)(0))
         Assert.Equal("BLDRUCKAVQ [-o Dok00001.pdf] [-i where BPKEYNRINHAB = '4711' and MAILINGID = 'D1']", lines(0)(1))
         Assert.Equal("BLDRUCK [-o Dok00002.pdf] [-i where NRPAR00 = '123456789' and NRDOC00 = 'D2']", lines(0)(2))
+        Assert.Equal("BLDRUCKAVQ [-o Dok00003.pdf] [-i where BPKEYNRINHAB = '' and MAILINGID = 'D3']", lines(0)(3))
         Assert.Equal("BLDRUCKAVQ [-o Dok00021.pdf] [-i where BPKEYNRINHAB = '4711' and MAILINGID = 'D21']", lines(2)(1))
         Dim parts As DataTable = Query("edoka", "select partno, anzahl_dokumente from edex_bl_druckjob_part where druckjobnr = @p0 order by partno", job)
         Assert.Equal({"1:10", "2:5"}, parts.Rows.Cast(Of DataRow).Select(Function(r) r(0) & ":" & r(1)))
@@ -47,7 +48,7 @@ Public Class RemoteCallTests
     <Fact>
     Public Sub GetDokumentBLPDF_renames_the_files_when_a_part_cannot_be_recorded()
         Dim tg As String = NewTgNummer()
-        Dim job As Integer = NewJob(tg, Enumerable.Range(0, 12).Select(Function(i) Tuple.Create(Of Object, String)(1, "4711")))
+        Dim job As Integer = NewJob(tg, Enumerable.Range(0, 20).Select(Function(i) Tuple.Create(Of Object, String)(1, "4711")))
         Query("edoka", "insert into edex_bl_druckjob_part (druckjobnr, partno) values (@p0, 1)", job)
         Dim before As Integer = LastEntryNumber()
 
@@ -55,7 +56,18 @@ Public Class RemoteCallTests
 
         Assert.Contains(EntriesSince(before), Function(e) e.StartsWith("EDKB07: Fehler bei Create_Printjob"))
         Assert.Equal(10, File.ReadAllLines(ParamFile("ParamFileOutputPath", tg, "00", job, ".txt")).Length)
-        Assert.Equal(2, File.ReadAllLines(ParamFile("ParamFileOutputPath", tg, "01", job, ".txt")).Length)
+        Assert.Equal(10, File.ReadAllLines(ParamFile("ParamFileOutputPath", tg, "01", job, ".txt")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub GetDokumentBLPDF_of_a_job_without_creation_date_still_sets_status_1()
+        Dim tg As String = NewTgNummer()
+        Dim job As Integer = NewJob(tg, {Tuple.Create(Of Object, String)(1, "4711")})
+        Query("edoka", "update edex_bl_druckjob set erstellt_am = null where druckjobnr = @p0", job)
+
+        RemoteService().GetDokumentBLPDF(job)
+
+        Assert.Equal(1, CInt(Scalar("edoka", "select status from edex_bl_druckjob where druckjobnr = @p0", job)))
     End Sub
 
     <Fact>
@@ -118,7 +130,7 @@ Public Class RemoteCallTests
                       "MDAVQ [-o " & name & "003.pdf] [-i where BPKEYNRINHAB = '1234567890' and MAILINGID = 'H3' and AUFTRAG = 'A3']",
                       "MDZV [-o " & name & "004.pdf] [-i where NRPAR00 = '555' and DOKID = 'Z4' and DOKTYP = 'ZVPAPI']"},
                      File.ReadAllLines(Path.Combine(Setting("ParamFileOutputPath", "EDKB07_ColdMehrfach.XML"), name & ".txt")))
-        Assert.Equal(pdf, CType(output, Byte()).Take(pdf.Length))
+        Assert.Equal(pdf, CType(output, Byte()))
     End Sub
 
     <Fact>
