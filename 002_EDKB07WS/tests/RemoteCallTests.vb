@@ -48,7 +48,7 @@ Public Class RemoteCallTests
     <Fact>
     Public Sub GetDokumentBLPDF_renames_the_files_when_a_part_cannot_be_recorded()
         Dim tg As String = NewTgNummer()
-        Dim job As Integer = NewJob(tg, Enumerable.Range(0, 20).Select(Function(i) Tuple.Create(Of Object, String)(1, "4711")))
+        Dim job As Integer = NewJob(tg, Enumerable.Range(0, 12).Select(Function(i) Tuple.Create(Of Object, String)(1, "4711")))
         Query("edoka", "insert into edex_bl_druckjob_part (druckjobnr, partno) values (@p0, 1)", job)
         Dim before As Integer = LastEntryNumber()
 
@@ -56,7 +56,7 @@ Public Class RemoteCallTests
 
         Assert.Contains(EntriesSince(before), Function(e) e.StartsWith("EDKB07: Fehler bei Create_Printjob"))
         Assert.Equal(10, File.ReadAllLines(ParamFile("ParamFileOutputPath", tg, "00", job, ".txt")).Length)
-        Assert.Equal(10, File.ReadAllLines(ParamFile("ParamFileOutputPath", tg, "01", job, ".txt")).Length)
+        Assert.Equal(2, File.ReadAllLines(ParamFile("ParamFileOutputPath", tg, "01", job, ".txt")).Length)
     End Sub
 
     <Fact>
