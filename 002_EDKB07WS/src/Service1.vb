@@ -83,11 +83,9 @@ Public Class Service1
             m_log = New bms.Logging(6, Common.Common.JobType.SubmitJob)
             m_log.Start()
         Catch ex As Exception
-            WirteLog("BMS-Connection / XML: " & ex.Message, (ApplicationPath() & ("Error.txt")))
+            WriteLog("BMS-Connection / XML: " & ex.Message, ApplicationPath() & "Error.txt")
             Exit Sub
         End Try
-
-        Dim fwoutput As New IO.FileSystemWatcher
 
         Try
 
@@ -244,7 +242,7 @@ Public Class Service1
             myLog.InsertJournale("EDKB07: Stop EDKB07 " & Now, clsLog.Enum_InfoTyp.Keine)
             m_log.Ende()
         Catch ex As Exception
-            WirteLog("BMS-Connection / XML: " & ex.Message, (ApplicationPath() & ("Error.txt")))
+            WriteLog("BMS-Connection / XML: " & ex.Message, ApplicationPath() & "Error.txt")
             Exit Sub
         End Try
 
@@ -255,7 +253,7 @@ Public Class Service1
     ''' Appends to sPfad, creating the file if needed. All exceptions are swallowed so that a
     ''' logging failure never escapes to the caller.
     ''' </summary>
-    Private Sub WirteLog(ByVal stext As String, ByVal sPfad As String)
+    Private Sub WriteLog(ByVal stext As String, ByVal sPfad As String)
         Try
             ' Fehlerausgabe in Datei schreiben
             Dim fsServerFilestream As New FileStream(sPfad, FileMode.Append)
