@@ -19,14 +19,14 @@ Public Class Verarbeitung
             If partno = 0 Then
                 Dim SQLcn As New SqlClient.SqlConnection(Globals.sConnectionString)
 
-                Dim xxDA_Druckjob As New SqlClient.SqlDataAdapter _
+                Dim da_Druckjob As New SqlClient.SqlDataAdapter _
                     ("Select * From edex_bl_druckjob where tgnummer =@tgnummer and filetimestamp=@erstelltam", SQLcn)
 
-                xxDA_Druckjob.SelectCommand.Parameters.AddWithValue("@tgnummer", TGNr)
-                xxDA_Druckjob.SelectCommand.Parameters.AddWithValue("@erstelltam", timestmp)
+                da_Druckjob.SelectCommand.Parameters.AddWithValue("@tgnummer", TGNr)
+                da_Druckjob.SelectCommand.Parameters.AddWithValue("@erstelltam", timestmp)
                 ' The builder derives the UPDATE from this SELECT, so the table's key must be
                 ' among the selected columns.
-                Dim cb_Druckjob As New SqlClient.SqlCommandBuilder(xxDA_Druckjob)
+                Dim cb_Druckjob As New SqlClient.SqlCommandBuilder(da_Druckjob)
                 Dim ds_Druckjob As New DataSet
                 Dim fileDruckjob As New FileStream(Globals.OutputFolder & "\" & TGNr & sPartNo & timestmp & ".pdf", FileMode.OpenOrCreate, FileAccess.Read)
                 Dim byteimageDruckjob(CInt(fileDruckjob.Length) - 1) As Byte
@@ -34,18 +34,18 @@ Public Class Verarbeitung
                 fileDruckjob.Close()
                 SQLcn.Open()
                 Try
-                    xxDA_Druckjob.Fill(ds_Druckjob, "edex_bl_druckjob")
+                    da_Druckjob.Fill(ds_Druckjob, "edex_bl_druckjob")
                     ' If no row matches, Rows(0) throws and the method returns False. If several
                     ' match, only the first is updated.
                     ds_Druckjob.Tables("edex_bl_druckjob").Rows(0)("pdfdokument") = byteimageDruckjob
-                    xxDA_Druckjob.Update(ds_Druckjob, "edex_bl_druckjob")
+                    da_Druckjob.Update(ds_Druckjob, "edex_bl_druckjob")
                 Finally
                     SQLcn.Close()
                 End Try
 
                 fileDruckjob = Nothing
                 ds_Druckjob = Nothing
-                xxDA_Druckjob = Nothing
+                da_Druckjob = Nothing
                 SQLcn = Nothing
 
 
@@ -61,18 +61,18 @@ Public Class Verarbeitung
 
             Dim SQLcs As New SqlClient.SqlConnection(Globals.sConnectionString)
 
-            Dim xxDA As New SqlClient.SqlDataAdapter("Select * From edex_bl_druckjob where tgnummer =@tgnummer and filetimestamp=@erstelltam", SQLcs)
-            xxDA.SelectCommand.Parameters.AddWithValue("@tgnummer", TGNr)
-            xxDA.SelectCommand.Parameters.AddWithValue("@erstelltam", timestmp)
-            Dim cb As New SqlClient.SqlCommandBuilder(xxDA)
+            Dim da As New SqlClient.SqlDataAdapter("Select * From edex_bl_druckjob where tgnummer =@tgnummer and filetimestamp=@erstelltam", SQLcs)
+            da.SelectCommand.Parameters.AddWithValue("@tgnummer", TGNr)
+            da.SelectCommand.Parameters.AddWithValue("@erstelltam", timestmp)
+            Dim cb As New SqlClient.SqlCommandBuilder(da)
             Dim ds As New DataSet
-            xxDA.Fill(ds, "druckjob")
+            da.Fill(ds, "druckjob")
             Dim DJobNr As Integer
             ' The job number looked up here links the part row to its print job.
             DJobNr = CInt(ds.Tables(0).Rows(0).Item("druckjobnr"))
 
             SQLcs.Dispose()
-            xxDA.Dispose()
+            da.Dispose()
             cb.Dispose()
             ds.Dispose()
 
@@ -80,8 +80,8 @@ Public Class Verarbeitung
             Dim SQLc As New SqlClient.SqlConnection(Globals.sConnectionString)
 
             ' Both values are Integers, so the concatenated SQL holds only digits.
-            Dim xxDAp As New SqlClient.SqlDataAdapter("Select * From edex_bl_druckjob_part where druckjobnr=" & LTrim(Str(DJobNr)) & "  and partno=" & LTrim(Str(partno)), SQLc)
-            Dim cbp As New SqlClient.SqlCommandBuilder(xxDAp)
+            Dim dap As New SqlClient.SqlDataAdapter("Select * From edex_bl_druckjob_part where druckjobnr=" & LTrim(Str(DJobNr)) & "  and partno=" & LTrim(Str(partno)), SQLc)
+            Dim cbp As New SqlClient.SqlCommandBuilder(dap)
             Dim dsp As New DataSet
             Dim file As New FileStream(Globals.OutputFolder & "\" & TGNr & sPartNo & timestmp & ".pdf", FileMode.OpenOrCreate, FileAccess.Read)
             Dim byteimage(CInt(file.Length) - 1) As Byte
@@ -89,16 +89,16 @@ Public Class Verarbeitung
             file.Close()
             SQLc.Open()
             Try
-                xxDAp.Fill(dsp, "edex_bl_druckjob_part")
+                dap.Fill(dsp, "edex_bl_druckjob_part")
                 dsp.Tables("edex_bl_druckjob_part").Rows(0)("pdfdokument") = byteimage
-                xxDAp.Update(dsp, "edex_bl_druckjob_part")
+                dap.Update(dsp, "edex_bl_druckjob_part")
             Finally
                 SQLc.Close()
             End Try
 
             file = Nothing
             dsp = Nothing
-            xxDAp = Nothing
+            dap = Nothing
             SQLc = Nothing
 
             System.IO.File.Delete(Globals.TempPath & "\" & TGNr & sPartNo & timestmp & "_summary.pdf")
