@@ -104,16 +104,16 @@ Module modMehrfachdruck
                 'Nun Zeile schreiben
                 Select Case genDok.Typ
                     Case clsMehrfachdruck_Data.Enum_Typ.EDOKA
-                        t.WriteLine(ParsParamDfg(Global_md_ParamCfgEdoka, sPartnerNr, genDok, cFilename, print_title))
+                        t.WriteLine(ParsParamCfg(Global_md_ParamCfgEdoka, sPartnerNr, genDok, cFilename, print_title))
                     Case clsMehrfachdruck_Data.Enum_Typ.HOST
                         'Bei den HOST-Dokumenten wird zwischen 9-stelliger (Host) und >9-stelligen (Avaloq) Personenummern unterschieden
                         If Len(sPartnerNr) = 9 Then
-                            t.WriteLine(ParsParamDfg(Global_md_ParamCfgHost, sPartnerNr, genDok, cFilename, print_title))
+                            t.WriteLine(ParsParamCfg(Global_md_ParamCfgHost, sPartnerNr, genDok, cFilename, print_title))
                         Else
-                            t.WriteLine(ParsParamDfg(Global_md_ParamCfgAvaloq, sPartnerNr, genDok, cFilename, print_title))
+                            t.WriteLine(ParsParamCfg(Global_md_ParamCfgAvaloq, sPartnerNr, genDok, cFilename, print_title))
                         End If
                     Case clsMehrfachdruck_Data.Enum_Typ.ZV
-                        t.WriteLine(ParsParamDfg(Global_md_ParamCfgZv, sPartnerNr, genDok, cFilename, print_title))
+                        t.WriteLine(ParsParamCfg(Global_md_ParamCfgZv, sPartnerNr, genDok, cFilename, print_title))
                 End Select
             Next
             t.Close()
@@ -130,7 +130,7 @@ Module modMehrfachdruck
         End Try
     End Sub
 
-    Private Function ParsParamDfg(ByVal sOrgString As String, _
+    Private Function ParsParamCfg(ByVal sOrgString As String, _
                                   ByVal snrpar00 As String, _
                                   ByVal gendok As clsMehrfachdruck_Data, _
                                   ByVal sFilename As String, _
@@ -151,10 +151,10 @@ Module modMehrfachdruck
             sRet = sRet.Replace("##Paginator##", gendok.DokumentId)
             sRet = sRet.Replace("##FileName##", sFilename & sDokumentNr)
         Catch ex As Exception
-            m_log.Log("modMehrfachdruck:ParsParakDfg:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.Fehler)
+            m_log.Log("modMehrfachdruck:ParsParamCfg:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.Fehler)
         End Try
 
-        ParsParamDfg = sRet
+        ParsParamCfg = sRet
 
     End Function
 
