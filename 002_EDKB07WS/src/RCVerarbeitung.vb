@@ -23,8 +23,8 @@ Public NotInheritable Class RCVerarbeitung
         ' every file name of this job.
         Dim sNow As String = Format(Now, "yyyyMMddHHmmss")
 
-        Dim m_log As New clsLog
-        m_log.InsertJournale("EDKB07: Start Remotingaufruf " & Now() & " DruckjobID: " & DruckjobID, clsLog.Enum_InfoTyp.Keine)
+        Dim myLog As New clsLog
+        myLog.InsertJournale("EDKB07: Start Remotingaufruf " & Now() & " DruckjobID: " & DruckjobID, clsLog.Enum_InfoTyp.Keine)
         PrepareWordandDistiller()
         Dim sTGNummer As String = ""
         Dim sfiletimestamp As String = ""
@@ -58,7 +58,7 @@ Public NotInheritable Class RCVerarbeitung
         Catch ex As Exception
             conn.Close()
             com.Parameters.Clear()
-            m_log.InsertJournale("EDKB07: Fehler beim Auslesen von UserID und Erstelltam-Datum " & Now() & " Error: " & ex.Message & " DruckjobID: " & DruckjobID, clsLog.Enum_InfoTyp.Warnung)
+            myLog.InsertJournale("EDKB07: Fehler beim Auslesen von UserID und Erstelltam-Datum " & Now() & " Error: " & ex.Message & " DruckjobID: " & DruckjobID, clsLog.Enum_InfoTyp.Warnung)
         End Try
         ' Test mode writes only a marker file and leaves the job status unchanged.
         If Not UseTestMode Then
@@ -79,7 +79,7 @@ Public NotInheritable Class RCVerarbeitung
                 conn.Close()
                 com.Parameters.Clear()
             Catch ex As Exception
-                m_log.InsertJournale("EDKB07: Fehler bei Übergabe des Parameterfiles an Cold " & Now() & " Error: " & ex.Message & " DruckjobID: " & DruckjobID, clsLog.Enum_InfoTyp.Warnung)
+                myLog.InsertJournale("EDKB07: Fehler bei Übergabe des Parameterfiles an Cold " & Now() & " Error: " & ex.Message & " DruckjobID: " & DruckjobID, clsLog.Enum_InfoTyp.Warnung)
                 conn.Close()
                 com.Parameters.Clear()
 
@@ -107,7 +107,7 @@ Public NotInheritable Class RCVerarbeitung
     ''' Finally, after the loop. Returns the number of document rows.
     ''' </summary>
     Private Function Create_Printjob(ByVal druckjobid As Integer, ByVal timestamp As String, ByVal userid As String) As Integer
-        Dim m_log As New clsLog
+        Dim myLog As New clsLog
 
         Dim dt_dokumentid As New Data.DataTable
         Dim partstr As String = ""
@@ -143,7 +143,7 @@ Public NotInheritable Class RCVerarbeitung
                     druckbareID = dt_dokumentid.Rows(i).Item("nrpar00")
                 Catch ex As Exception
                     druckbareID = ""
-                    Globals.m_log.Log("RCVerarbeitung:Create_Printjob:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.Error)
+                    m_log.Log("RCVerarbeitung:Create_Printjob:" & ex.Message & ex.StackTrace, Common.Common.JournalEntryType.Error)
                 End Try
 
                 ' Type 3 with an ID longer than 8 characters uses NRPAR00/NRDOK00. Up to 8
@@ -189,7 +189,7 @@ Public NotInheritable Class RCVerarbeitung
             End If
         Catch ex As Exception
             If mypfile IsNot Nothing Then mypfile.Close()
-            m_log.InsertJournale("EDKB07: Fehler bei Create_Printjob " & Now() & " Error: " & ex.Message & " DruckjobID: " & druckjobid, clsLog.Enum_InfoTyp.Warnung)
+            myLog.InsertJournale("EDKB07: Fehler bei Create_Printjob " & Now() & " Error: " & ex.Message & " DruckjobID: " & druckjobid, clsLog.Enum_InfoTyp.Warnung)
         Finally
             Try
                 ' The Catch sits outside the loop, so the first failed rename leaves every
@@ -206,7 +206,7 @@ Public NotInheritable Class RCVerarbeitung
                     End If
                 Next
             Catch ex As Exception
-                Globals.m_log.Log("EDKB07: Fehler beim umbenennen " & Now() & " Error: " & ex.Message & " DruckjobID: " & druckjobid, Common.Common.JournalEntryType.Error)
+                m_log.Log("EDKB07: Fehler beim umbenennen " & Now() & " Error: " & ex.Message & " DruckjobID: " & druckjobid, Common.Common.JournalEntryType.Error)
             End Try
         End Try
         Return anz
@@ -284,7 +284,7 @@ Public NotInheritable Class RCVerarbeitung
     ''' </summary>
     Public Sub PrepareWordandDistiller()
         If Not Office2010 Then
-            Dim m_log As New clsLog
+            Dim myLog As New clsLog
             Dim clnumber As Integer = 0
             ' More than one process named OwnName means another instance is running, and then
             ' nothing here is touched.
@@ -301,11 +301,11 @@ Public NotInheritable Class RCVerarbeitung
                     ' Kills only processes started more than ProcessIdleTime minutes ago. With 30,
                     ' one started 20 minutes ago survives.
                     If p.StartTime < DateAdd(DateInterval.Minute, -ProcessIdleTime, Now()) Then
-                        m_log.InsertJournale("EDKB07: Beenden Prozess: " & p.ProcessName, clsLog.Enum_InfoTyp.Keine)
+                        myLog.InsertJournale("EDKB07: Beenden Prozess: " & p.ProcessName, clsLog.Enum_InfoTyp.Keine)
                         p.Kill()
                     End If
                 Catch ex As Exception
-                    m_log.InsertJournale("EDKB07: Fehler beim Killen von Programminstanz", clsLog.Enum_InfoTyp.Keine)
+                    myLog.InsertJournale("EDKB07: Fehler beim Killen von Programminstanz", clsLog.Enum_InfoTyp.Keine)
                 End Try
             Next
             ' Distiller is not restarted while any of the configured other batch processes is
@@ -328,25 +328,25 @@ Public NotInheritable Class RCVerarbeitung
             If Trim(NameDistiller) <> "" Then
                 For Each p As Process In Process.GetProcessesByName(NameDistiller)
                     Try
-                        m_log.InsertJournale("EDKB07: Distiller Close", clsLog.Enum_InfoTyp.Information)
+                        myLog.InsertJournale("EDKB07: Distiller Close", clsLog.Enum_InfoTyp.Information)
                         p.Close()
 
                         ' The two-second pause comes before the second loop kills every Distiller
                         ' instance still listed.
                         Threading.Thread.Sleep(2000)
                     Catch ex As Exception
-                        m_log.InsertJournale("EDKB07: Fehler beim Regulären Beenden der Distiller Instanz", clsLog.Enum_InfoTyp.Keine)
+                        myLog.InsertJournale("EDKB07: Fehler beim Regulären Beenden der Distiller Instanz", clsLog.Enum_InfoTyp.Keine)
                     End Try
                 Next
             End If
             If Trim(NameDistiller) <> "" Then
                 For Each p As Process In Process.GetProcessesByName(NameDistiller)
                     Try
-                        m_log.InsertJournale("EDKB07: Distiller Kill", clsLog.Enum_InfoTyp.Keine)
+                        myLog.InsertJournale("EDKB07: Distiller Kill", clsLog.Enum_InfoTyp.Keine)
                         p.Kill()
 
                     Catch ex As Exception
-                        m_log.InsertJournale("EDKB07: Fehler beim Killen der Distiller Instanz", clsLog.Enum_InfoTyp.Keine)
+                        myLog.InsertJournale("EDKB07: Fehler beim Killen der Distiller Instanz", clsLog.Enum_InfoTyp.Keine)
                     End Try
                 Next
             End If
@@ -354,14 +354,14 @@ Public NotInheritable Class RCVerarbeitung
                 ' "TRUE" in any case makes Shell wait without timeout for Distiller to exit, which
                 ' blocks this call. Otherwise Shell returns at once.
                 If UCase(OpenModeDistiller) = "TRUE" Then
-                    m_log.InsertJournale("EDKB07: Distiller Start", clsLog.Enum_InfoTyp.Keine)
+                    myLog.InsertJournale("EDKB07: Distiller Start", clsLog.Enum_InfoTyp.Keine)
                     Shell(PathDistiller, AppWinStyle.NormalNoFocus, True, -1)
                 Else
-                    m_log.InsertJournale("EDKB07: Distiller Start", clsLog.Enum_InfoTyp.Keine)
+                    myLog.InsertJournale("EDKB07: Distiller Start", clsLog.Enum_InfoTyp.Keine)
                     Shell(PathDistiller, AppWinStyle.NormalNoFocus, False, -1)
                 End If
             Catch ex As Exception
-                m_log.InsertJournale("EDKB07: Fehler beim Start von Distiller", clsLog.Enum_InfoTyp.Keine)
+                myLog.InsertJournale("EDKB07: Fehler beim Start von Distiller", clsLog.Enum_InfoTyp.Keine)
             End Try
         End If
 
@@ -372,13 +372,13 @@ Public NotInheritable Class RCVerarbeitung
     ''' StartMehrfachDruck left it.
     ''' </summary>
     Public Sub GetColdMehrfachDruck(ByVal sTGNummer As String, ByVal iJobID As Integer, ByVal colData As Object, ByRef binOutput As Object) Implements EDKB07Verarbeitung.EDKB07Verarbeitung.IEDKB07.GetColdMehrfachDruck
-        Dim m_log As New clsLog
+        Dim myLog As New clsLog
         Try
-            m_log.InsertJournale("EDKB07: Mehrfachdruck von " & sTGNummer & " angefordert " & Now() & " DruckjobID: " & iJobID, clsLog.Enum_InfoTyp.Keine)
+            myLog.InsertJournale("EDKB07: Mehrfachdruck von " & sTGNummer & " angefordert " & Now() & " DruckjobID: " & iJobID, clsLog.Enum_InfoTyp.Keine)
             modMehrfachdruck.StartMehrfachDruck(sTGNummer, iJobID, colData, binOutput)
-            m_log.InsertJournale("EDKB07: Mehrfachdruck von " & sTGNummer & " angeschlossen " & Now() & " DruckjobID: " & iJobID, clsLog.Enum_InfoTyp.Keine)
+            myLog.InsertJournale("EDKB07: Mehrfachdruck von " & sTGNummer & " angeschlossen " & Now() & " DruckjobID: " & iJobID, clsLog.Enum_InfoTyp.Keine)
         Catch ex As Exception
-            m_log.InsertJournale("EDKB07: Mehrfachdruck Allg. Fehler: " & Now() & " Error: " & ex.Message & " DruckjobID: " & iJobID, clsLog.Enum_InfoTyp.Warnung)
+            myLog.InsertJournale("EDKB07: Mehrfachdruck Allg. Fehler: " & Now() & " Error: " & ex.Message & " DruckjobID: " & iJobID, clsLog.Enum_InfoTyp.Warnung)
         End Try
 
 
