@@ -76,7 +76,7 @@ Module Globals
     ''' EVLog supplies only its Source name.
     ''' </summary>
     Public Sub PrintLog(ByVal message As String, _
-    Optional ByVal eventmessage As System.Diagnostics.EventLogEntryType = _
+    Optional ByVal entrytype As System.Diagnostics.EventLogEntryType = _
     System.Diagnostics.EventLogEntryType.Information)
         ' Registering an event source needs rights to change the Windows registry. The check
         ' avoids attempting that on every call.
@@ -86,7 +86,7 @@ Module Globals
         End If
         EVLog.Source = "EDKB07 Log"
         System.Diagnostics.EventLog.WriteEntry(EVLog.Source, message, _
-        eventmessage)
+        entrytype)
     End Sub
 
 

@@ -104,7 +104,7 @@ Public Class clsMehrfachdruck_Data
     ''' checked.
     ''' </summary>
     Public Sub New(ByVal DokID As String, _
-                    ByVal iPartnerNr As String, _
+                    ByVal sPartnerNr As String, _
                     ByVal sTyp As Enum_Typ, _
                     ByVal bOfficeDokument As Boolean, _
                     ByVal sDokTyp As String, _
@@ -113,7 +113,7 @@ Public Class clsMehrfachdruck_Data
                      ByVal sErstellungsdatum As String)
 
         m_DokumentId = DokID
-        m_PartnerNr = iPartnerNr
+        m_PartnerNr = sPartnerNr
         m_Typ = sTyp
         m_OfficeDokument = bOfficeDokument
         m_DokumentTyp = sDokTyp
