@@ -171,7 +171,7 @@ Module ModPrintjob
   End Sub
 
   ''' <summary>
-  '''   Speichert die aufbereiteten PDF-Daten in der Druckauftarg
+  '''   Speichert die aufbereiteten PDF-Daten in den Druckauftrag
   ''' </summary>
   ''' <param name="partno"> Parteinummer </param>
   ''' <remarks></remarks>
@@ -294,9 +294,8 @@ Module ModPrintjob
       dataadapter.Fill(dataset, "docs")
       ' Item(1) is the second column of Select *, so this depends on the column order of doks.
       Dim b As Byte() = dataset.Tables(0).Rows(0).Item(1)
-      Dim Laenge As Long = b.Length
       Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Quittung, IO.FileMode.Create, IO.FileAccess.Write)
-      fs.Write(b, 0, Laenge)
+      fs.Write(b, 0, b.Length)
       fs.Close()
 
     Catch ex As Exception
@@ -338,9 +337,8 @@ Module ModPrintjob
 
         'Ausgabe der Datendaten aufs Drucken
         Dim b As Byte() = dataset.Tables(0).Rows(0).Item("pdfdokument")
-        Dim Laenge As Long = b.Length
         Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Dokumente_PDF, IO.FileMode.Create, IO.FileAccess.Write)
-        fs.Write(b, 0, Laenge)
+        fs.Write(b, 0, b.Length)
         fs.Close()
 
       Catch ex As Exception
@@ -367,9 +365,8 @@ Module ModPrintjob
 
         'Ausgabe der Datendaten aufs Drucken
         Dim b As Byte() = dataset.Tables(0).Rows(0)("pdfdokument")
-        Dim Laenge As Long = b.Length
         Dim fs As New System.IO.FileStream(Workverzeichnis & Dokumentname_Dokumente_PDF, IO.FileMode.Create, IO.FileAccess.Write)
-        fs.Write(b, 0, Laenge)
+        fs.Write(b, 0, b.Length)
         fs.Close()
 
       Catch ex As Exception
@@ -392,7 +389,7 @@ Module ModPrintjob
   ''' <summary>
   '''   Erstellt in pdf-Druckauftrag
   ''' </summary>
-  ''' <param name="partno">Parteinummber</param>
+  ''' <param name="partno">Parteinummer</param>
   ''' <remarks></remarks>
   Private Sub Generate_PDF(ByVal partno As Integer)
     '* Setup a PDF document to hold all the pages
