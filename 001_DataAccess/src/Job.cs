@@ -211,17 +211,15 @@ namespace DataAccess
             {
                 SqlCommand comm;
                 SqlDataAdapter da;
-                DataSet ds;
                 comm = new SqlCommand();
                 da = new SqlDataAdapter();
-                ds = new DataSet();
                 conn.Open();
                 comm.CommandType = CommandType.StoredProcedure;
                 comm.Connection = conn;
                 comm.CommandText = "GetNotifications";
                 comm.Parameters.Add(new SqlParameter("@ProgrammId", programmId));
                 da.SelectCommand = comm;
-                // The local ds is never used; the result goes into the caller's DataSet.
+                // The result goes into the caller's DataSet.
                 da.Fill(notifications);
                 conn.Close();
             }
@@ -242,17 +240,15 @@ namespace DataAccess
             {
                 SqlCommand comm;
                 SqlDataAdapter da;
-                DataSet ds;
                 comm = new SqlCommand();
                 da = new SqlDataAdapter();
-                ds = new DataSet();
                 conn.Open();
                 comm.CommandType = CommandType.StoredProcedure;
                 comm.Connection = conn;
                 comm.CommandText = "GetFailedExecutionJobs";
                 comm.Parameters.Add(new SqlParameter("@ProgrammId", programmId));
                 da.SelectCommand = comm;
-                // The result goes into the caller's DataSet, not the local ds.
+                // The result goes into the caller's DataSet.
                 da.Fill(failedExecjobs);
                 conn.Close();
             }
@@ -273,7 +269,6 @@ namespace DataAccess
             {
                 var comm = new SqlCommand();
                 var da = new SqlDataAdapter();
-                var ds = new DataSet();
                 conn.Open();
                 comm.CommandType = CommandType.StoredProcedure;
                 comm.Connection = conn;
@@ -411,9 +406,9 @@ namespace DataAccess
                 da.SelectCommand = comm;
                 da.Fill(ds);
                 conn.Close();
-                if (ds.Tables.Count > 0 && ds.Tables[0 ].Rows.Count > 0)
+                if (ds.Tables.Count > 0 && ds.Tables[0].Rows.Count > 0)
                 {
-                    parameterValue = ds.Tables[0 ].Rows[0 ][0].ToString();
+                    parameterValue = ds.Tables[0].Rows[0][0].ToString();
                 }
             }
             catch (Exception ex)
