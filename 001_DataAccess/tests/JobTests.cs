@@ -14,7 +14,7 @@ using Xunit;
 
 namespace DataAccess.Tests
 {
-    /// <summary>Jobs 9 to 12 of the library, on the bms database through the SQL Server stand-in.</summary>
+    /// <summary>DataAccess.Job on the bms database through the SQL Server stand-in.</summary>
     public class JobTests
     {
         static readonly Random random = new Random();

@@ -1,4 +1,4 @@
-''' <summary>Jobs 2 and 3: Cold's return files in ColdOutputFolder.</summary>
+''' <summary>Cold's return files in ColdOutputFolder.</summary>
 <Collection("Service")>
 Public Class ColdReturnTests
     Private Const Stamp As String = "20261216093000"

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 
-''' <summary>Job 7: the journal through clsLog and the journal classes, on the journale database.</summary>
+''' <summary>The journal through clsLog and the journal classes, on the journale database.</summary>
 Public Class JournalTests
     Public Sub New()
         UseServiceSettings()

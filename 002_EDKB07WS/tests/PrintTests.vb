@@ -1,4 +1,4 @@
-''' <summary>Job 6: the print-ready PDF of RCVerarbeitung.PrintJobF, through remoting.</summary>
+''' <summary>The print-ready PDF of RCVerarbeitung.PrintJobF, through remoting.</summary>
 <Collection("Service")>
 Public Class PrintTests
     Private Shared Function Print() As RCVerarbeitung

@@ -1,4 +1,4 @@
-''' <summary>Jobs 4 and 5: the remote calls of IEDKB07, through remoting as a client makes them.</summary>
+''' <summary>The remote calls of IEDKB07, through remoting as a client makes them.</summary>
 <Collection("Service")>
 Public Class RemoteCallTests
     Private ReadOnly m_service As ServiceFixture

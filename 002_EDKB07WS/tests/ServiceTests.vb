@@ -1,4 +1,4 @@
-''' <summary>Job 1: the service started and stopped as mono-service runs it.</summary>
+''' <summary>The service started and stopped as mono-service runs it.</summary>
 Public Class ServiceTests
     Private Shared Function IsRunning() As Boolean
         Return CBool(Scalar("bms", "select isrunning from programm where programmid = 6"))
