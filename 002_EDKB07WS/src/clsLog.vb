@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The service's journal: Startlog opens a journal in the journale database, InsertJournale adds
-''' entries to the journal that was started last in this process.
+''' entries to the journal that was started last in this process. The watcher and the remote calls
+''' share the one journal connection, so they write one after the other.
 ''' </summary>
 Public Class clsLog
 
@@ -17,13 +18,15 @@ Public Class clsLog
         journal.iApplikationnr = applikationnr
         journal.daStart = Now
         journal.bFehlerhaft = False
-        conn_journale.OpenConnection()
-        Try
-            journal.Insert()
-            m_journalid = journal.iJournalnr.Value
-        Finally
-            conn_journale.CloseConnection(True)
-        End Try
+        SyncLock conn_journale
+            conn_journale.OpenConnection()
+            Try
+                journal.Insert()
+                m_journalid = journal.iJournalnr.Value
+            Finally
+                conn_journale.CloseConnection(True)
+            End Try
+        End SyncLock
     End Sub
 
     Public Sub InsertJournale(ByVal text As String, ByVal typ As Enum_InfoTyp)
@@ -32,12 +35,14 @@ Public Class clsLog
         eintrag.iJournalnr = CInt(m_journalid)
         eintrag.sEintrag = text
         eintrag.daDatumzeit = Now
-        conn_journale.OpenConnection()
-        Try
-            eintrag.Insert()
-        Finally
-            conn_journale.CloseConnection(True)
-        End Try
+        SyncLock conn_journale
+            conn_journale.OpenConnection()
+            Try
+                eintrag.Insert()
+            Finally
+                conn_journale.CloseConnection(True)
+            End Try
+        End SyncLock
     End Sub
 
 End Class

@@ -35,6 +35,15 @@ Public Class JournalTests
     End Sub
 
     <Fact>
+    Public Sub Entries_written_from_several_threads_at_once_are_all_stored()
+        Dim text As String = "EDKB07: gleichzeitig " & Guid.NewGuid().ToString()
+        Dim log As New clsLog
+        log.Startlog(1)
+        Threading.Tasks.Parallel.For(0, 8, Sub(i) log.InsertJournale(text, clsLog.Enum_InfoTyp.Keine))
+        Assert.Equal(8, CInt(Scalar("journale", "select count(*) from journaleintrag where eintrag = @p0", text)))
+    End Sub
+
+    <Fact>
     Public Sub Update_and_Delete_of_an_entry_take_effect()
         Dim log As New clsLog
         log.Startlog(1)
